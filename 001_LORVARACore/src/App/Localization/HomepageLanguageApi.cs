@@ -131,8 +131,9 @@ public static class HomepageLanguageApi
             // If several keys normalize alike, such as "zh_CN" and "zh-cn", the first one wins.
             if (string.Equals(NormalizeCode(prop.Name), target, StringComparison.Ordinal))
             {
-                // A JSON null branch yields null here, so the caller falls back to "default".
-                return prop.Value.GetString();
+                // A branch that is not a string (null, number, object) yields null here, so the
+                // caller falls back to "default".
+                return prop.Value.ValueKind == JsonValueKind.String ? prop.Value.GetString() : null;
             }
         }
         // When target has no dash, neutral equals target and this pass finds nothing new.
@@ -142,7 +143,7 @@ public static class HomepageLanguageApi
             {
                 if (string.Equals(NormalizeCode(prop.Name), neutral, StringComparison.Ordinal))
                 {
-                    return prop.Value.GetString();
+                    return prop.Value.ValueKind == JsonValueKind.String ? prop.Value.GetString() : null;
                 }
             }
         }

@@ -2,7 +2,6 @@ using System.Diagnostics;
 
 using LORVARA.Core.App;
 using LORVARA.Core.App.Config;
-using LORVARA.Core.App.Basics;
 using LORVARA.Core.App.IoC;
 using LORVARA.Core.Logging;
 
@@ -160,7 +159,7 @@ public sealed class DiscordRichPresenceService : GeneralService {
       _gameStart,
       DateTime.Now,
       _ReadLauncherMemory(),
-      Metadata.Version.BaseName);
+      Basics.VersionName);
 
     // 去重：状态没变且距上次发送不足 30 秒就跳过；
     // 此时 IsConnected 可能已是 false，因此下面仍要检查连接并按需重连。

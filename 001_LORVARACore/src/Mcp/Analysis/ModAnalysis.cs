@@ -1,5 +1,4 @@
 using LORVARA.Core.Minecraft;
-using LORVARA.Core.Model.Mod;
 using LORVARA.Core.Utils;
 
 namespace LORVARA.Core.Mcp.Analysis;
