@@ -206,8 +206,8 @@ public static class ModArchiveReader
                 continue;
             }
 
-            // A single-bracket table header ends dependency context.
-            if (line.StartsWith('[') && !line.StartsWith("[["))
+            // Any other table header, such as [[mods]], ends dependency context.
+            if (line.StartsWith('['))
             {
                 FlushDependency();
                 currentTableIsDependency = false;
@@ -278,6 +278,7 @@ public static class ModArchiveReader
         using var doc = JsonDocument.Parse(text);
         var root = doc.RootElement;
         JsonElement entry;
+        if (root.ValueKind == JsonValueKind.Object && root.TryGetProperty("modList", out var modList)) root = modList;
         if (root.ValueKind == JsonValueKind.Array)
         {
             // Only the first entry of an array is used, and an empty array yields null. This

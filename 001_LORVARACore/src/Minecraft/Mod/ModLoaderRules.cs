@@ -38,8 +38,8 @@ public static class ModLoaderRules
         if (profile.Has("forge"))
         {
             var version = profile.Loaders["forge"];
-            if (version.Length > 0 && version[0] is >= '1' and <= '9') return true;
-            if (version.StartsWith("1", StringComparison.Ordinal) && version.Length > 1 && version[1] == '.') return true;
+            // A bare 1.x Forge version is legacy; one led by its MC version ("1.20.1-47.2.0") is judged below.
+            if (version.StartsWith("1", StringComparison.Ordinal) && version.Length > 1 && version[1] == '.' && !version.Contains('-')) return true;
         }
         var minecraft = profile.MinecraftVersion;
         // Only "1.x" versions are judged by number; blank or other formats count as not legacy.
@@ -106,10 +106,11 @@ public static class ModLoaderRules
                 case "quilt-loader": map["quilt_loader"] = parts[2]; break;
                 case "forge": map["forge"] = parts[2]; break;
                 case "neoforge": map["neoforge"] = parts[2]; break;
+                case "liteloader": map["liteloader"] = parts[2]; break;
                 case "loader":
-                    // A bare "loader" artifact counts only under a neoforged group.
+                    // A bare "loader" artifact counts only under a neoforged group and never replaces the neoforge version.
                     if (parts[0].Contains("neoforged", StringComparison.OrdinalIgnoreCase))
-                        map["neoforge"] = parts[2];
+                        map.TryAdd("neoforge", parts[2]);
                     break;
             }
         }

@@ -25,7 +25,7 @@ public sealed class ThemePackageService(string themesDirectory, string temporary
                 // The directory name must equal the manifest ID.
                 if (!Path.GetFileName(directory).Equals(manifest.Id, StringComparison.OrdinalIgnoreCase))
                     throw new InvalidDataException("Theme directory does not match its ID.");
-                return new ThemeCatalogItem(directory, manifest);
+                return new ThemeCatalogItem(directory, manifest, null);
             }
             catch (Exception exception) when (exception is not OutOfMemoryException)
             {

@@ -162,7 +162,7 @@ public static class ThemeVersionRange
         if (comparison != 0) return comparison;
         comparison = left.Patch.CompareTo(right.Patch);
         if (comparison != 0) return comparison;
-        if (left.Prerelease.Length == 0 || right.Prerelease.Length == 0) return left.Prerelease.Length.CompareTo(right.Prerelease.Length);
+        if (left.Prerelease.Length == 0 || right.Prerelease.Length == 0) return right.Prerelease.Length.CompareTo(left.Prerelease.Length);
         for (var index = 0; index < Math.Min(left.Prerelease.Length, right.Prerelease.Length); index++)
         {
             var leftId = left.Prerelease[index];
