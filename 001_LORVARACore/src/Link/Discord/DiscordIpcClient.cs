@@ -234,8 +234,9 @@ public sealed class DiscordIpcClient : IDisposable {
   }
 
   private static bool _ReadExactly(Stream stream, byte[] buffer, int offset, int count, int timeoutMs) {
-    // The deadline is checked only between reads, so a Read already in progress is not cut short.
+    // The deadline also cancels a read in progress, so a peer that never answers cannot hold the caller.
     var deadline = timeoutMs < 0 ? long.MaxValue : Environment.TickCount64 + timeoutMs;
+    using var timeout = new CancellationTokenSource(timeoutMs);
     var read = 0;
     while (read < count) {
       if (stream is NamedPipeClientStream pipe && !pipe.IsConnected) {
@@ -246,7 +247,14 @@ public sealed class DiscordIpcClient : IDisposable {
         return false;
       }
 
-      var bytesRead = stream.Read(buffer, offset + read, count - read);
+      int bytesRead;
+      try {
+        bytesRead = stream.ReadAsync(buffer, offset + read, count - read, timeout.Token).GetAwaiter().GetResult();
+      }
+      catch (OperationCanceledException) {
+        return false;
+      }
+
       // Zero bytes means the other end closed the pipe.
       if (bytesRead <= 0) {
         return false;

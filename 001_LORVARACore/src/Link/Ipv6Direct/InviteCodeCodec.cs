@@ -162,7 +162,7 @@ public static class InviteCodeCodec
 
         var parts = normalized.ToString().Split('-');
 
-        if (parts.Length != 5 || !parts[0].Equals("LORVARA6A", StringComparison.OrdinalIgnoreCase))
+        if (parts.Length != 5 || parts[1].Length != KeyLength || !parts[0].Equals("LORVARA6A", StringComparison.OrdinalIgnoreCase))
         {
             error = "邀请码应以 LORVARA6A- 开头，形如 LORVARA6A-XXXX-NS-XXXXXXXX-…。";
             return false;

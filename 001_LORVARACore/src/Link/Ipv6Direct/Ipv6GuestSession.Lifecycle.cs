@@ -65,7 +65,7 @@ public sealed class Ipv6GuestSession : IAsyncDisposable
 
         _peer = new UdpReliablePeer(
             hostInvite.Token, hostInvite.Secret, peerId, isHost: false,
-            send: SendToHostAsync);
+            sendRawAsync: SendToHostAsync);
 
         _peer.OnReachabilityChanged += reachable =>
         {
@@ -100,7 +100,7 @@ public sealed class Ipv6GuestSession : IAsyncDisposable
         // Invalid invites are rejected before any socket is bound, so nothing needs releasing on
         // this path.
         if (hostInvite.Kind != InviteKind.HostInvite || hostInvite.Secret is null)
-            throw new ArgumentException("必须使用房主生成的 BSK- 邀请码。", nameof(hostInvite));
+            throw new ArgumentException("必须使用房主生成的邀请码（第二段以 H 开头）。", nameof(hostInvite));
 
         var udp = TunnelBridgeHelper.BindUdpSocket(localPublicIpv6, "[Guest]");
         var udpPort = (ushort)((IPEndPoint)udp.LocalEndPoint!).Port;

@@ -113,7 +113,7 @@ public sealed class Ipv6HostSession : IAsyncDisposable
             return false;
         if (ack.Kind != InviteKind.GuestAck)
         {
-            message = "这不是好友发来的回执码（应以 ACK- 开头）。";
+            message = "这不是好友发来的回执码（回执码的第二段以 A 开头）。";
             return false;
         }
         if (!InviteCodeCodec.VerifyGuestAck(ack, _token, _secret))
@@ -209,9 +209,9 @@ public sealed class Ipv6HostSession : IAsyncDisposable
             var virtualId = Interlocked.Increment(ref _nextPeerId);
             var peer = new UdpReliablePeer(
                 _token, _secret, peerId, isHost: true,
-                send: data => SendToAsync(ep, virtualId, data),
-                requireOnlineAuth: _requireOnlineAuth,
-                localServerInfoProvider: () => (
+                sendRawAsync: data => SendToAsync(ep, virtualId, data),
+                localRequiresOnlineAuth: _requireOnlineAuth,
+                localGameServerStatus: () => (
                     Volatile.Read(ref _lanServerStatusKnown) != 0,
                     Volatile.Read(ref _lanServerAvailable) != 0));
 
