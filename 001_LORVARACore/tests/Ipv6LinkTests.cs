@@ -1,5 +1,6 @@
 using System.Net;
 using System.Net.Sockets;
+using LORVARA.Core.App.Configuration;
 using LORVARA.Core.Link.Ipv6Direct;
 
 namespace LORVARA.Core.Tests;
@@ -42,7 +43,8 @@ public class Ipv6LinkTests
     }
 
     // Job: IPv6 direct link. Host and guest on ::1 (the detector finds no public address here): bytes written to
-    // the guest's proxy cross the tunnel to the host's Minecraft port and come back; a disconnected guest's ack is refused.
+    // the guest's proxy cross the tunnel to the host's Minecraft port and come back, the guest announces its proxy
+    // on the LAN (pointed at loopback here), and a disconnected guest's ack is refused.
     [Fact]
     public async Task Link_ProxyReachesHostServer_DisconnectRevokesAck()
     {
@@ -54,6 +56,8 @@ public class Ipv6LinkTests
             var stream = client.GetStream();
             await stream.CopyToAsync(stream);
         });
+        using var lan = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
+        ConfigService.TrySetValue("LinkLanAnnounceEndpoint", lan.Client.LocalEndPoint!.ToString());
         try
         {
             await using var host = Ipv6HostSession.Start(IPAddress.IPv6Loopback, ((IPEndPoint)echo.LocalEndpoint).Port);
@@ -73,6 +77,9 @@ public class Ipv6LinkTests
                 await write;
                 Assert.Equal(sent, received);
             }
+
+            var announce = await lan.ReceiveAsync().WaitAsync(TimeSpan.FromSeconds(10));
+            Assert.Equal($"[AD]{guest.LocalProxyPort}[/AD]", System.Text.Encoding.UTF8.GetString(announce.Buffer).Split("[/MOTD]")[1]);
 
             var peer = Assert.Single(host.GetPeers());
             Assert.True(await host.DisconnectPeerAsync(peer.VirtualId));

@@ -13,7 +13,6 @@ internal static class LanBroadcastHelper
 {
     private const string LOG_MODULE = "Link";
     private const int IntervalMs = 1500;
-    private static readonly IPEndPoint LanGroup = new(IPAddress.Parse("224.0.2.60"), 4445);
 
     /// <summary>
     /// Reads the state before every announcement and sends only while its first value is true.
@@ -22,6 +21,7 @@ internal static class LanBroadcastHelper
     public static async Task RunAnnouncerAsync(Func<(bool Active, string Motd, ushort Port)> state, CancellationToken ct)
     {
         using var udp = new UdpClient(AddressFamily.InterNetwork);
+        var target = IPEndPoint.Parse(LORVARA.Core.App.Config.Link.LanAnnounceEndpoint);
         var warned = false;
         while (!ct.IsCancellationRequested)
         {
@@ -29,7 +29,7 @@ internal static class LanBroadcastHelper
             {
                 var (active, motd, port) = state();
                 if (active)
-                    await udp.SendAsync(Encoding.UTF8.GetBytes($"[MOTD]{motd}[/MOTD][AD]{port}[/AD]"), LanGroup, ct).ConfigureAwait(false);
+                    await udp.SendAsync(Encoding.UTF8.GetBytes($"[MOTD]{motd}[/MOTD][AD]{port}[/AD]"), target, ct).ConfigureAwait(false);
             }
             catch (OperationCanceledException) { break; }
             catch (Exception ex)
