@@ -241,9 +241,9 @@ public static class CrashLogAnalyzer
         {
             var parts = m.Groups[1].Value.Split('.');
             var pkg = string.Join('.', parts.Take(2));
-            // The prefix checks also drop keys like "net.minecraftforge" that the set lists only
-            // by exact name.
-            if (skip.Contains(pkg) || pkg.StartsWith("java.", StringComparison.Ordinal)
+            // One-word entries (java, sun, cpw, ...) match the first segment. The prefix checks also
+            // drop keys like "net.minecraftforge" that the set lists only by exact name.
+            if (skip.Contains(pkg) || skip.Contains(parts[0]) || pkg.StartsWith("java.", StringComparison.Ordinal)
                 || pkg.StartsWith("net.minecraft", StringComparison.Ordinal))
                 continue;
             // Case-insensitive, first-seen order, capped at 12.

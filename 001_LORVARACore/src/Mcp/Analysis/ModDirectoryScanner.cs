@@ -65,7 +65,7 @@ public static class ModDirectoryScanner
 
         foreach (var path in files)
         {
-            if (!ModJarReader.LooksLikeArchive(path)) continue;
+            if (!ModJarReader.LooksLikeArchive(StripDisabledSuffix(path))) continue;
             FileInfo info;
             try
             {

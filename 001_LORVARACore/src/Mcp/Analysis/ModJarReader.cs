@@ -139,12 +139,15 @@ public static class ModJarReader
         string modId = "", name = "", version = "", description = "", authors = "";
         var depends = new List<string>();
         var section = "";
+        // 依赖表里 modId 写在 versionRange、mandatory 前面，整张表读完才能记下；mandatory=false 的可选依赖不记。
+        string depId = "", depRange = "";
+        var depMandatory = true;
 
         void Assign(string n, string v)
         {
             // Only the "mods" table fills the fields, and the first value of each key wins, so a
             // second [[mods]] entry cannot overwrite the first. Any table whose name starts with
-            // "dependencies" adds its modId to Depends.
+            // "dependencies" collects one dependency, added to Depends when its table ends.
             if (section == "mods")
             {
                 switch (n)
@@ -156,17 +159,22 @@ public static class ModJarReader
                     case "authors" when authors.Length == 0: authors = v; break;
                 }
             }
-            else if (section.StartsWith("dependencies", StringComparison.OrdinalIgnoreCase)
-                     && n == "modId" && v.Length > 0)
+            else if (section.StartsWith("dependencies", StringComparison.OrdinalIgnoreCase))
             {
-                depends.Add(v + " " + GetPendingRange());
+                switch (n)
+                {
+                    case "modId": depId = v; break;
+                    case "versionRange": depRange = v; break;
+                    case "mandatory": depMandatory = v != "false"; break;
+                }
             }
         }
 
-        string GetPendingRange()
+        void EndDependency()
         {
-            var match = Regex.Match(text, @"versionRange\s*=\s*""([^""]*)""");
-            return match.Success ? match.Groups[1].Value : "";
+            if (depId.Length > 0 && depMandatory) depends.Add(depId + " " + depRange);
+            depId = depRange = "";
+            depMandatory = true;
         }
 
         bool inMulti = false;
@@ -202,12 +210,14 @@ public static class ModJarReader
                 continue;
             if (line.StartsWith("[[", StringComparison.Ordinal))
             {
-                section = line.Trim('[', ']');
+                EndDependency();
+                section = StripComment(line).Trim('[', ']');
                 continue;
             }
             if (line.StartsWith('['))
             {
-                section = line.Trim('[', ']');
+                EndDependency();
+                section = StripComment(line).Trim('[', ']');
                 continue;
             }
 
@@ -238,6 +248,7 @@ public static class ModJarReader
             }
         }
 
+        EndDependency();
         // With neither modId nor displayName there is no usable mod table, so the next reader gets
         // a turn.
         if (modId.Length == 0 && name.Length == 0) return null;
@@ -449,10 +460,25 @@ public static class ModJarReader
         }
     }
 
+    /// <summary>去掉引号和行尾的 # 注释：<c>"x" #mandatory</c> 读作 x。</summary>
     private static string Unquote(string value)
     {
+        value = StripComment(value);
         if (value.Length >= 2 && value[0] == '"' && value[^1] == '"') return value[1..^1];
         if (value.Length >= 2 && value[0] == '\'' && value[^1] == '\'') return value[1..^1];
         return value;
+    }
+
+    /// <summary>去掉引号外面的 # 注释。</summary>
+    private static string StripComment(string line)
+    {
+        char quote = '\0';
+        for (var i = 0; i < line.Length; i++)
+        {
+            if (quote != '\0') { if (line[i] == quote) quote = '\0'; }
+            else if (line[i] is '"' or '\'') quote = line[i];
+            else if (line[i] == '#') return line[..i].TrimEnd();
+        }
+        return line;
     }
 }

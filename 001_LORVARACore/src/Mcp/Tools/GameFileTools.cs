@@ -1,3 +1,4 @@
+using System.IO.Compression;
 using System.Net.Http;
 using System.Security.Cryptography;
 using System.Text;
@@ -68,7 +69,7 @@ internal static class GameFileTools {
 
                 var options = ReadOptions(path);
 
-                var key = args.Str("key").Trim();
+                var key = args.Str("key", "").Trim();
                 if (key.Length > 0) {
                     // A default KeyValuePair has a null Key, which is how "not found" is detected.
                     // Lookup ignores case and the first duplicate wins.
@@ -100,7 +101,7 @@ internal static class GameFileTools {
                     ("path", path),
                     ("total", options.Count),
                     ("returned", list.Count),
-                    ("truncated", options.Count > list.Count),
+                    ("truncated", items.Count() > list.Count),
                     ("options", list)));
             }),
         });
@@ -144,14 +145,14 @@ internal static class GameFileTools {
                 if (failure != null) return Task.FromResult<object>(failure);
                 var instance = location!;
 
-                var key = args.Str("key").Trim();
+                var key = args.Str("key", "").Trim();
                 // The pattern excludes colons and whitespace, so the key cannot move the key/value
                 // split of the line.
                 if (!OptionKeyPattern.IsMatch(key))
                     return Task.FromResult<object>(McpResults.Error(
                         $"「{key}」不是合法的设置项名。", "键名只能是字母、数字、下划线、点、横线，最长 64 个字符。"));
 
-                var value = args.Str("value");
+                var value = args.Str("value", "");
                 // A newline would add extra lines to options.txt, each read back as its own key.
                 if (value.Contains('\n') || value.Contains('\r'))
                     return Task.FromResult<object>(McpResults.Error("值里不能有换行。"));
@@ -239,7 +240,7 @@ internal static class GameFileTools {
                     return Task.FromResult<object>(McpResults.Error(
                         $"实例 {instance.Name} 没有 saves 目录。", "这个实例还没生成过存档。"));
 
-                var pick = args.Str("save").Trim();
+                var pick = args.Str("save", "").Trim();
                 List<string> targets;
                 if (pick.Length > 0) {
                     // A null result is treated as "not found", the same as a missing directory.
@@ -390,7 +391,7 @@ internal static class GameFileTools {
                 if (failure != null) return failure;
                 var instance = location!;
 
-                var url = args.Str("url").Trim();
+                var url = args.Str("url", "").Trim();
                 if (!Uri.TryCreate(url, UriKind.Absolute, out var uri))
                     return McpResults.Error("url 不是合法的绝对地址。");
                 if (!string.Equals(uri.Scheme, Uri.UriSchemeHttps, StringComparison.OrdinalIgnoreCase))
@@ -416,7 +417,7 @@ internal static class GameFileTools {
 
                 // 先落到临时文件，校验通过再挪到最终位置
                 var tempPath = destination + ".mcpdownload";
-                var expectedHash = args.Str("sha256").Trim();
+                var expectedHash = args.Str("sha256", "").Trim();
                 try {
                     using var response = await HttpRequest.Create(url)
                         .SendAsync(null, true, true, HttpCompletionOption.ResponseContentRead, 3, token)

@@ -46,7 +46,7 @@ internal static class ModTools
                 .Bool("includeDisabled", "是否包含已禁用的 mod，默认包含。")
                 .Bool("readMetadata", "是否打开 jar 读元数据（modId/版本/依赖）。关掉只列文件名，速度快很多。")
                 .Str("filter", "按关键词过滤，匹配文件名、modId 或显示名。")
-                .Int("limit", "最多返回多少条，默认 300。", minimum: 1, maximum: 5000)
+                .Int("limit", "最多返回多少条，默认 300。", min: 1, max: 5000)
                 .Build(),
             Required = McpCapability.Read,
             Handler = (args, _) =>
@@ -564,7 +564,7 @@ internal static class ModTools
                         // keeps size 0, so it shows as empty instead of dropping out of the list.
                         try
                         {
-                            size = new DirectoryInfo(entry.FullPath)
+                            size = new DirectoryInfo(entry.Path)
                                 .EnumerateFiles("*", SearchOption.AllDirectories)
                                 .Sum(f => f.Length);
                         }
@@ -575,10 +575,10 @@ internal static class ModTools
 
                         saves.Add(new Dictionary<string, object?>
                         {
-                            ["name"] = entry.FileName,
+                            ["name"] = entry.Name,
                             ["size"] = InstanceAnalyzer.FormatSize(size),
                             ["modified"] = entry.Modified.ToString("yyyy-MM-dd HH:mm"),
-                            ["path"] = entry.FullPath,
+                            ["path"] = entry.Path,
                         });
                     }
                 }
@@ -631,9 +631,9 @@ internal static class ModTools
 
         return ModDirectoryScanner.ScanEntries(directory).Select(e => new Dictionary<string, object?>
         {
-            ["name"] = e.FileName,
+            ["name"] = e.Name,
             ["type"] = e.IsDirectory ? "directory" : "file",
-            ["size"] = e.IsDirectory ? "" : InstanceAnalyzer.FormatSize(e.SizeBytes),
+            ["size"] = e.IsDirectory ? "" : InstanceAnalyzer.FormatSize(e.Size),
             ["modified"] = e.Modified.ToString("yyyy-MM-dd HH:mm"),
         }).ToList();
     }

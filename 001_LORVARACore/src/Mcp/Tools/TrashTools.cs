@@ -68,7 +68,10 @@ internal static class TrashTools
                                 ["fileName"] = info.Name,
                                 ["batch"] = Path.GetFileName(batch),
                                 ["size"] = InstanceAnalyzer.FormatSize(info.Length),
-                                ["deletedAt"] = info.LastWriteTime.ToString("yyyy-MM-dd HH:mm:ss"),
+                                // 移动文件不改修改时间，删除时间只记在批次目录名里。
+                                ["deletedAt"] = System.DateTime.TryParseExact(Path.GetFileName(batch), "yyyyMMdd-HHmmss", null, System.Globalization.DateTimeStyles.None, out var deletedAt)
+                                    ? deletedAt.ToString("yyyy-MM-dd HH:mm:ss")
+                                    : null,
                             });
                         }
                     }
