@@ -19,10 +19,18 @@ public sealed class HttpRequest
     };
 
     private readonly string _url;
+    private readonly List<KeyValuePair<string, string>> _headers = [];
 
     private HttpRequest(string url) => _url = url;
 
     public static HttpRequest Create(string url) => new(url);
+
+    /// <summary>给请求加上一个请求头。</summary>
+    public HttpRequest WithHeader(string name, string value)
+    {
+        _headers.Add(new(name, value));
+        return this;
+    }
 
     /// <summary>
     /// 发出请求：没有正文时是 GET，有正文时是 POST。失败时按 <paramref name="retries"/> 重试。
@@ -35,6 +43,8 @@ public sealed class HttpRequest
         for (var attempt = 0; ; attempt++)
         {
             var request = new HttpRequestMessage(content == null ? HttpMethod.Get : HttpMethod.Post, _url) { Content = content };
+            foreach (var (name, value) in _headers)
+                request.Headers.TryAddWithoutValidation(name, value);
             HttpResponseMessage response;
             try
             {
