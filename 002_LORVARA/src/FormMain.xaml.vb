@@ -45,6 +45,7 @@ Public Class FormMain
     ''' <summary>当前右侧的页面。</summary>
     Public PageRight As MyPageRight = Nothing
     Private FrmOtherLeft As PageOtherLeft = Nothing
+    Private FrmAIChat As PageAIChat = Nothing
 
     ''' <summary>当前左侧的页面。</summary>
     Public ReadOnly Property PageLeft As Object
@@ -54,6 +55,7 @@ Public Class FormMain
     End Property
 
     Private Sub FormMain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        PageSetupUI.HiddenRefresh()
         PageChange(PageType.Launch)
     End Sub
 
@@ -91,14 +93,19 @@ Public Class FormMain
                 PageChangeLeft(FrmLaunchLeft)
                 PageChangeRight(Nothing)
             Case PageType.Link
+                If FrmLinkMain Is Nothing Then FrmLinkMain = New PageLinkMain
                 PageChangeLeft(Nothing)
                 PageChangeRight(FrmLinkMain)
             Case PageType.Other
                 If FrmOtherLeft Is Nothing Then FrmOtherLeft = New PageOtherLeft
                 PageChangeLeft(FrmOtherLeft)
                 FrmOtherLeft.PageChange(SubType)
+            Case PageType.AI
+                If FrmAIChat Is Nothing Then FrmAIChat = New PageAIChat
+                PageChangeLeft(Nothing)
+                PageChangeRight(FrmAIChat)
             Case Else
-                ' 设置与 AI 助手：页面尚未加入，不显示内容
+                ' 设置：页面尚未加入，不显示内容
                 PageChangeLeft(Nothing)
                 PageChangeRight(Nothing)
         End Select

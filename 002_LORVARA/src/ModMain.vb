@@ -13,8 +13,8 @@ Public Module ModMain
     Public FrmMain As FormMain = Nothing
     ''' <summary>启动页左侧（PageLaunchLeft），在它加入后设置。</summary>
     Public FrmLaunchLeft As Object = Nothing
-    ''' <summary>联机页（PageLinkMain），在它加入后设置。</summary>
-    Public FrmLinkMain As Object = Nothing
+    ''' <summary>联机页，首次进入联机标签时创建。</summary>
+    Public FrmLinkMain As PageLinkMain = Nothing
 
 #End Region
 

@@ -332,6 +332,8 @@ Public Class PageAIChat
         TxtInput.Clear()
 
         StreamTextBox = AddMessageUi("assistant", "正在思考……")
+        ' 占位文字只用于显示，收到第一段回复时被替换
+        StreamTextBox.FullText = ""
         LabStatus.Text = "正在生成……"
         IsStreaming = True
         BtnSend.Visibility = Visibility.Hidden
@@ -340,6 +342,8 @@ Public Class PageAIChat
         StreamTimer.Start()
 
         Dim Completed As Boolean = False
+        ' 本轮回复在气泡文本中的起点：之前是上几轮的回复与工具进度，不属于本轮的 assistant 消息
+        Dim RoundStart As Integer = 0
         Try
             ' Agent 循环：最多执行 4 轮工具链
             Dim Round As Integer = 0
@@ -347,6 +351,7 @@ Public Class PageAIChat
             ' tools run but Completed stays False, so Finally adds no closing assistant message.
             While Round < 4
                 Round += 1
+                RoundStart = StreamTextBox.FullText.Length
                 Dim PendingToolCalls As List(Of AIChatToolCall) = Nothing
 
                 Dim Context As List(Of AIChatMessage) = GetContext()
@@ -367,7 +372,7 @@ Public Class PageAIChat
                 End If
 
                 ' 保存 assistant 消息（含 tool_calls 元数据）
-                Dim AiMsg As New AIChatMessage("assistant", StreamTextBox.FullText)
+                Dim AiMsg As New AIChatMessage("assistant", StreamTextBox.FullText.Substring(RoundStart))
                 AiMsg.ToolCallsData = BuildToolCallsData(PendingToolCalls)
                 Messages.Add(AiMsg)
 
@@ -396,8 +401,8 @@ Public Class PageAIChat
             ' Only a run that ends without pending tool calls is saved. Cancelled or failed
             ' replies stay on screen but never enter the context, while the user message stays in
             ' Messages either way.
-            If Completed AndAlso StreamTextBox IsNot Nothing AndAlso StreamTextBox.FullText <> "" Then
-                Messages.Add(New AIChatMessage("assistant", StreamTextBox.FullText))
+            If Completed AndAlso StreamTextBox IsNot Nothing AndAlso StreamTextBox.FullText.Substring(RoundStart) <> "" Then
+                Messages.Add(New AIChatMessage("assistant", StreamTextBox.FullText.Substring(RoundStart)))
             End If
 
             ' With StreamTextBox cleared, a late timer tick becomes a no-op.

@@ -212,7 +212,7 @@ Public Class PageAIWeb
     Private Sub BtnExternal_Click(sender As Object, e As RoutedEventArgs) Handles BtnExternal.Click
         If CurrentModel Is Nothing Then Exit Sub
         ' Opens the model's start address, not the page currently shown in the WebView.
-        Process.Start(CurrentModel.Url)
+        OpenWebsite(CurrentModel.Url)
     End Sub
 
     Private Sub UpdateStatus()
