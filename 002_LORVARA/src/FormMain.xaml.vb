@@ -38,6 +38,8 @@ Public Class FormMain
         DownloadMod
         ''' <summary>云端账号</summary>
         DownloadShader
+        ''' <summary>服务器管理</summary>
+        ServerManager
     End Enum
 
     ''' <summary>当前的标签。</summary>
@@ -88,6 +90,7 @@ Public Class FormMain
         TitleButton(Type).SetChecked(True, False, False)
         Select Case Type
             Case PageType.Launch
+                If FrmLaunchLeft Is Nothing Then FrmLaunchLeft = New PageLaunchLeft
                 PageChangeLeft(FrmLaunchLeft)
                 PageChangeRight(Nothing)
             Case PageType.Link

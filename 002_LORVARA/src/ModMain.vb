@@ -11,8 +11,8 @@ Public Module ModMain
 
     ''' <summary>主窗口。</summary>
     Public FrmMain As FormMain = Nothing
-    ''' <summary>启动页左侧（PageLaunchLeft），在它加入后设置。</summary>
-    Public FrmLaunchLeft As Object = Nothing
+    ''' <summary>启动页左侧，第一次切换到启动页时创建。</summary>
+    Public FrmLaunchLeft As PageLaunchLeft = Nothing
     ''' <summary>联机页（PageLinkMain），在它加入后设置。</summary>
     Public FrmLinkMain As Object = Nothing
 

@@ -994,7 +994,7 @@ Public Module ModServerList
                     Throw New Exception("列表里已经有这个服务器了")
                 End If
             Next
-            Dim EntryText As String = If(HasPort, Host & ":" & Port.ToString(), Host)
+            Dim EntryText As String = If(HasPort, If(Host.Contains(":"), "[" & Host & "]", Host) & ":" & Port.ToString(), Host)
             CenterList.Add({If(String.IsNullOrWhiteSpace(Name), EntryText, Name), EntryText, ""})
 
             '保存，附带当前已记录的版本名单

@@ -4,7 +4,7 @@ Imports MeloongCore.Extensions
 Imports Newtonsoft.Json.Linq
 
 Namespace LORVARA
-Module ModServerManager
+Public Module ModServerManager
 
     ' ============ 数据类 ============
 
@@ -352,11 +352,11 @@ Module ModServerManager
             If Inst.ServerType = "paper" Then
                 Progress?.Invoke("正在获取 Paper 构建信息（Purpur API）……")
                 Dim bd = CType(NetRequestByClient($"https://api.purpurmc.org/v2/purpur/{Inst.McVersion}", Nothing, Nothing, Nothing, "*/*", 25000, Nothing, True, Nothing, False, True).DeserializeJson(), JObject)
-                ' The latest build number is used for the file name and the download address.
+                ' The latest build number is used for the download address.
                 Dim BuildNumber As Integer = bd("builds")("latest")
-                Dim PurpurFileName = $"purpur-{Inst.McVersion}-{BuildNumber}.jar"
                 Dim DlUrl = $"https://api.purpurmc.org/v2/purpur/{Inst.McVersion}/{BuildNumber}/download"
-                TargetFile = Path.Combine(Inst.Folder, PurpurFileName)
+                ' Saved as server.jar, the name StartServer starts.
+                TargetFile = Path.Combine(Inst.Folder, "server.jar")
                 Progress?.Invoke($"正在下载 Paper {Inst.McVersion}（build {BuildNumber}）服务端……")
                 Await DownloadFileAsync(DlUrl, TargetFile, Progress)
             Else

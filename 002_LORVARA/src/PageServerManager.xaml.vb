@@ -321,7 +321,7 @@ Partial Public Class PageServerManager
                             ComboVersion.SelectedIndex = 0
                         End If
                     End Sub, False)
-            End Sub, Nothing, Threading.ThreadPriority.Normal)
+            End Sub, Nothing, System.Threading.ThreadPriority.Normal)
     End Sub
 
     Private Async Sub BtnCreateOk_Click(sender As Object, e As RoutedEventArgs) Handles BtnCreateOk.Click
