@@ -32,6 +32,8 @@ Public Class FormMain
         DownloadDataPack
         ''' <summary>聊天室</summary>
         OtherChat
+        ''' <summary>内置浏览器</summary>
+        OtherWeb
         ''' <summary>服务器列表</summary>
         DownloadResourcePack
         ''' <summary>百宝箱，这一版没有页面</summary>
@@ -45,6 +47,7 @@ Public Class FormMain
     ''' <summary>当前右侧的页面。</summary>
     Public PageRight As MyPageRight = Nothing
     Private FrmOtherLeft As PageOtherLeft = Nothing
+    Private FrmSetupLeft As PageSetupLeft = Nothing
 
     ''' <summary>当前左侧的页面。</summary>
     Public ReadOnly Property PageLeft As Object
@@ -97,8 +100,12 @@ Public Class FormMain
                 If FrmOtherLeft Is Nothing Then FrmOtherLeft = New PageOtherLeft
                 PageChangeLeft(FrmOtherLeft)
                 FrmOtherLeft.PageChange(SubType)
+            Case PageType.Setup
+                If FrmSetupLeft Is Nothing Then FrmSetupLeft = New PageSetupLeft
+                PageChangeLeft(FrmSetupLeft)
+                FrmSetupLeft.PageChange()
             Case Else
-                ' 设置与 AI 助手：页面尚未加入，不显示内容
+                ' AI 助手：页面尚未加入，不显示内容
                 PageChangeLeft(Nothing)
                 PageChangeRight(Nothing)
         End Select
@@ -144,6 +151,13 @@ Public Class FormMain
                                    PanHint.Children.Remove(Item)
                                End Sub
         Timer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' 进入吸附模式：隐藏主窗口，只留右下角的小窗。
+    ''' </summary>
+    Private Sub BtnTitleDock_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnTitleDock.Click
+        ModDock.ShowDock()
     End Sub
 
     ''' <summary>

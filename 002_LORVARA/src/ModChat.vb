@@ -140,7 +140,7 @@ Namespace LORVARA
                 Disconnect()
                 ' 先刷新 token（避免过期）
                 If Not Await ModCloudAccount.EnsureValidTokenAsync() Then
-                    RunInUi(Sub() RaiseEvent SystemMessage("云端登录已过期，请先在「启动页 → 云端账号」重新登录。"), False)
+                    RunInUi(Sub() RaiseEvent SystemMessage("云端登录已过期，请先在「更多 → 云端账号」重新登录。"), False)
                     Return False
                 End If
                 Dim currentToken As String = CStr(Settings.Get("CloudAccessToken", Nothing))

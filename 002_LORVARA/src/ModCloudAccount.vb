@@ -324,7 +324,7 @@ Namespace LORVARA
 #End Region
 
         ''' <summary>注销：清空本地保存的令牌与邮箱。</summary>
-        Public Async Sub SignOut()
+        Public Async Function SignOut() As Task
             Try
                 ' 尝试通知服务端注销（静默，不影响客户端清理）
                 Dim AccessToken = CType(Settings.Get("CloudAccessToken"), String)
@@ -341,7 +341,7 @@ Namespace LORVARA
             Settings.Set("CloudAccessToken", "")
             Settings.Set("CloudRefreshToken", "")
             Settings.Set("CloudUserEmail", "")
-        End Sub
+        End Function
 
     End Module
 

@@ -47,13 +47,14 @@ Module ModDock
             FrmMain.WindowState = WindowState.Normal
             FrmMain.Activate()
             ' Starts transparent at 86% scale so the 260 ms animation fades and zooms to full size
-            ' from the center.
+            ' from the center. A Window takes no transform, so the scale goes on its content.
             FrmMain.Opacity = 0
-            FrmMain.RenderTransform = New ScaleTransform(0.86, 0.86)
-            FrmMain.RenderTransformOrigin = New Point(0.5, 0.5)
+            Dim Root As UIElement = FrmMain.Content
+            Root.RenderTransform = New ScaleTransform(0.86, 0.86)
+            Root.RenderTransformOrigin = New Point(0.5, 0.5)
             AniStart({
                 AaOpacity(FrmMain, 1, 260, 0),
-                AaScaleTransform(FrmMain, 1, 260, 0)
+                AaScaleTransform(Root, 1, 260, 0)
             }, "Dock Expand")
             If OpenTouch Then TouchWindowOpen()
         Catch ex As Exception
@@ -61,7 +62,7 @@ Module ModDock
             ' Undoes the hidden, shrunken start state so a failed animation cannot leave the
             ' window invisible.
             FrmMain.Opacity = 1
-            FrmMain.RenderTransform = Nothing
+            CType(FrmMain.Content, UIElement).RenderTransform = Nothing
         End Try
     End Sub
 

@@ -185,7 +185,7 @@ Module ModRemotePlay
     Private Function GetFullPathFromPath(FileName As String) As String
         Try
             Dim envPath = Environment.GetEnvironmentVariable("PATH")
-            For Each dir In envPath.Split(";"c)
+            For Each dir As String In envPath.Split(";"c)
                 If dir = "" Then Continue For
                 Dim fullPath = Path.Combine(dir, FileName)
                 If File.Exists(fullPath) Then Return fullPath

@@ -17,9 +17,7 @@ Friend Module ModWebView
         Try
             Return CoreWebView2Environment.GetAvailableBrowserVersionString()
         Catch ex As Exception
-            ' ErrorInfo is written only when the caller's variable already holds a non-Nothing
-            ' value.
-            If ErrorInfo IsNot Nothing Then ErrorInfo = ex.Message
+            ErrorInfo = ex.Message
             Return Nothing
         End Try
     End Function
@@ -48,9 +46,15 @@ Friend Module ModWebView
 
     ''' <summary>直接加载一段 HTML 字符串</summary>
     Public Sub LoadHtml(ByVal WebView As WebView2, ByVal Html As String)
-        If WebView.CoreWebView2 Is Nothing Then Return
         Try
-            WebView.CoreWebView2.NavigateToString(Html)
+            If WebView.CoreWebView2 IsNot Nothing Then
+                WebView.CoreWebView2.NavigateToString(Html)
+            Else
+                ' 没有内核时控件显示不了页面：写入临时文件，交给系统浏览器打开
+                Dim HtmlPath = IO.Path.Combine(IO.Path.GetTempPath(), "LORVARA-WebView.html")
+                IO.File.WriteAllText(HtmlPath, Html)
+                OpenWebsite(HtmlPath)
+            End If
         Catch ex As Exception
             Logger.Error(ex, "WebView2 加载 HTML 失败", LogBehavior.AlertThenFeedback)
         End Try
@@ -77,7 +81,6 @@ Windows 11 与新版 Windows 10 通常已自带；若缺失，请点击下方链
 <p><a href='https://developer.microsoft.com/microsoft-edge/webview2/' target='_blank'>前往微软官方下载安装 WebView2 Runtime</a></p>
 <div class='detail'>{safeDetail}</div>
 </div></body></html>"
-        ' Shows nothing unless CoreWebView2 already exists, since LoadHtml returns early.
         LoadHtml(WebView, html)
     End Sub
 

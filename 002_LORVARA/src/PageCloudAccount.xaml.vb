@@ -21,13 +21,14 @@ Public Class PageCloudAccount
     End Sub
 
     Private Sub LoadConfig()
+        SettingService.RefreshSettings(PanConfig)
     End Sub
 
     '''<summary>刷新账号状态显示</summary>
     Private Sub RefreshStatus()
         ' An unconfigured service still shows the login panel, so the login handler must check
         ' configuration itself.
-        If Not IsConfigured() Then
+        If Not ModCloudAccount.IsConfigured() Then
             LabCloudStatus.Text = "服务尚未配置"
             LabCloudDetail.Text = "请在下方的服务配置中填入你的 Supabase 项目信息（URL 与 anon public key），并前往 supabase.com 执行初始化 SQL。"
             PanLogin.Visibility = Visibility.Visible
@@ -102,10 +103,10 @@ Public Class PageCloudAccount
         RefreshStatus()
     End Sub
 
-    Private Sub BtnCloudLogout_Click(sender As Object, e As RoutedEventArgs) Handles BtnCloudLogout.Click
+    Private Async Sub BtnCloudLogout_Click(sender As Object, e As RoutedEventArgs) Handles BtnCloudLogout.Click
         ' Only result 1, the "退出" button, signs out; cancel or close leaves the session.
         If MyMsgBox("确定要退出云端账号吗？", "退出登录", "退出", "取消", "", False, True, False, Nothing, Nothing, Nothing) <> 1 Then Exit Sub
-        SignOut()
+        Await SignOut()
         Hint("已退出登录。", HintType.Green, True)
         RefreshStatus()
     End Sub

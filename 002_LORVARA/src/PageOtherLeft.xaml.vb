@@ -9,7 +9,7 @@ Public Class PageOtherLeft
     ''' <summary>已经创建的右侧页面。</summary>
     Private ReadOnly Pages As New Dictionary(Of FormMain.PageSubType, MyPageRight)
 
-    Private Sub Item_Check(sender As Object, raiseByMouse As Boolean) Handles ItemRemotePlay.Check, ItemChat.Check, ItemServerList.Check, ItemCloud.Check
+    Private Sub Item_Check(sender As Object, raiseByMouse As Boolean) Handles ItemRemotePlay.Check, ItemChat.Check, ItemServerList.Check, ItemCloud.Check, ItemWeb.Check
         ' PageChange 选中入口时不是用户操作，不再重复切换
         If raiseByMouse Then PageChange(ItemType(sender))
     End Sub
@@ -37,6 +37,10 @@ Public Class PageOtherLeft
     ''' </summary>
     Private Function CreatePage(SubType As FormMain.PageSubType) As MyPageRight
         Select Case SubType
+            Case FormMain.PageSubType.DownloadDataPack : Return New PageRemotePlay
+            Case FormMain.PageSubType.OtherChat : Return New PageChat
+            Case FormMain.PageSubType.DownloadShader : Return New PageCloudAccount
+            Case FormMain.PageSubType.OtherWeb : Return New PageWebView
             Case Else
                 Return Nothing
         End Select
