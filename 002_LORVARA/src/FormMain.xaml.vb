@@ -32,6 +32,8 @@ Public Class FormMain
         DownloadDataPack
         ''' <summary>聊天室</summary>
         OtherChat
+        ''' <summary>内置浏览器</summary>
+        OtherWeb
         ''' <summary>服务器列表</summary>
         DownloadResourcePack
         ''' <summary>百宝箱，这一版没有页面</summary>
@@ -48,6 +50,7 @@ Public Class FormMain
     Public PageRight As MyPageRight = Nothing
     Private FrmOtherLeft As PageOtherLeft = Nothing
     Private FrmAIChat As PageAIChat = Nothing
+    Private FrmSetupLeft As PageSetupLeft = Nothing
 
     ''' <summary>当前左侧的页面。</summary>
     Public ReadOnly Property PageLeft As Object
@@ -103,14 +106,14 @@ Public Class FormMain
                 If FrmOtherLeft Is Nothing Then FrmOtherLeft = New PageOtherLeft
                 PageChangeLeft(FrmOtherLeft)
                 FrmOtherLeft.PageChange(SubType)
+            Case PageType.Setup
+                If FrmSetupLeft Is Nothing Then FrmSetupLeft = New PageSetupLeft
+                PageChangeLeft(FrmSetupLeft)
+                FrmSetupLeft.PageChange()
             Case PageType.AI
                 If FrmAIChat Is Nothing Then FrmAIChat = New PageAIChat
                 PageChangeLeft(Nothing)
                 PageChangeRight(FrmAIChat)
-            Case Else
-                ' 设置：页面尚未加入，不显示内容
-                PageChangeLeft(Nothing)
-                PageChangeRight(Nothing)
         End Select
     End Sub
 
@@ -154,6 +157,13 @@ Public Class FormMain
                                    PanHint.Children.Remove(Item)
                                End Sub
         Timer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' 进入吸附模式：隐藏主窗口，只留右下角的小窗。
+    ''' </summary>
+    Private Sub BtnTitleDock_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnTitleDock.Click
+        ModDock.ShowDock()
     End Sub
 
     ''' <summary>

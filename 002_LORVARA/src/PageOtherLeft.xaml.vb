@@ -9,7 +9,7 @@ Public Class PageOtherLeft
     ''' <summary>已经创建的右侧页面。</summary>
     Private ReadOnly Pages As New Dictionary(Of FormMain.PageSubType, MyPageRight)
 
-    Private Sub Item_Check(sender As Object, raiseByMouse As Boolean) Handles ItemRemotePlay.Check, ItemChat.Check, ItemServerList.Check, ItemServerManager.Check, ItemCloud.Check
+    Private Sub Item_Check(sender As Object, raiseByMouse As Boolean) Handles ItemRemotePlay.Check, ItemChat.Check, ItemServerList.Check, ItemServerManager.Check, ItemCloud.Check, ItemWeb.Check
         ' PageChange 选中入口时不是用户操作，不再重复切换
         If raiseByMouse Then PageChange(ItemType(sender))
     End Sub
@@ -33,10 +33,14 @@ Public Class PageOtherLeft
     End Sub
 
     ''' <summary>
-    ''' 新建子页面的右侧页面。页面尚未加入的子页面，以及没有页面的百宝箱（DownloadMod），返回 Nothing：右侧不显示内容。
+    ''' 新建子页面的右侧页面。没有页面的百宝箱（DownloadMod）返回 Nothing：右侧不显示内容。
     ''' </summary>
     Private Function CreatePage(SubType As FormMain.PageSubType) As MyPageRight
         Select Case SubType
+            Case FormMain.PageSubType.DownloadDataPack : Return New PageRemotePlay
+            Case FormMain.PageSubType.OtherChat : Return New PageChat
+            Case FormMain.PageSubType.DownloadShader : Return New PageCloudAccount
+            Case FormMain.PageSubType.OtherWeb : Return New PageWebView
             Case FormMain.PageSubType.DownloadResourcePack : Return New PageServerMain
             Case FormMain.PageSubType.ServerManager : Return New PageServerManager
             Case Else

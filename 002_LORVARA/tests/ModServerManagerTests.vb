@@ -10,7 +10,7 @@ Public Class ModServerManagerTests
         Dim Folder = Directory.CreateTempSubdirectory("lorvara-server-").FullName
         Dim Java = TestMinecraftFolder.WriteScript(Path.Combine(Folder, "java"),
             "echo 'Done! For help, type ""help""'" & vbLf &
-            "while read line; do echo ""got $line""; [ ""$line"" = stop ] && exit 0; done")
+            "while read line; do echo ""got $line""; [ ""$line"" = stop ] && echo ""$line"" > stopped && exit 0; done")
         File.WriteAllText(Path.Combine(Folder, "server.jar"), "")
         Dim Inst As New ServerInstance With {.Id = NewId(), .Name = "测试服", .Folder = Folder, .Port = 25599, .JavaPath = Java}
         Dim Lines As New ConcurrentQueue(Of String)
@@ -35,7 +35,8 @@ Public Class ModServerManagerTests
             StopServer()
             Assert.False(IsServerRunning())
             Assert.Null(RunningInstance)
-            Assert.True(SpinWait.SpinUntil(Function() Lines.Contains("got stop"), 5000))
+            ' 停止时发送了 stop（输出里的最后一行可能在进程退出后才到，不以它为准）
+            Assert.Equal("stop", File.ReadAllText(Path.Combine(Folder, "stopped")).Trim())
         Finally
             RemoveHandler LogLineReceived, Handler
             StopServer()
