@@ -22,6 +22,8 @@ Public Class Application
         FrmMain = New FormMain
         MainWindow = FrmMain
         FrmMain.Show()
+        ' 启动器的实例与游戏进程交给 MCP 工具与 Discord 状态
+        HostBridgeSet()
         ' 库中的服务：生命周期服务（如 Discord 状态）与 MCP 服务
         Lifecycle.Reach(LifecycleState.Loaded)
         If Settings.Get(Of Boolean)("McpEnabled") Then McpServerService.Start()

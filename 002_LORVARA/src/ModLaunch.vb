@@ -3,6 +3,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports LORVARA.Core.App
+Imports LORVARA.Core.Link.Discord
 Imports Newtonsoft.Json.Linq
 
 Namespace LORVARA
@@ -65,6 +66,8 @@ Public Class McLaunchOptions
     Public Instance As McInstance = Nothing
     ''' <summary>启动后直接进入的服务器：“主机”“主机:端口”或“[IPv6]:端口”，为空时不进服。</summary>
     Public ServerIp As String = ""
+    ''' <summary>追加在主类之前的 Java 参数。</summary>
+    Public ExtraArgs As IReadOnlyList(Of String) = Array.Empty(Of String)()
 End Class
 
 ''' <summary>登录方式，与设置 LoginType 的值对应。</summary>
@@ -204,7 +207,7 @@ Public Module ModLaunch
         Dim Instance = Options.Instance
         Dim Java = CStr(Settings.Get("LaunchJavaPath")).Trim()
         Dim Info As New ProcessStartInfo(If(Java = "", "java", Java)) With {.WorkingDirectory = Instance.PathIndie, .UseShellExecute = False}
-        For Each Argument In McLaunchArguments(Instance, CType(Login, McLoginLegacy).UserName, Options.ServerIp)
+        For Each Argument In McLaunchArguments(Instance, CType(Login, McLoginLegacy).UserName, Options.ServerIp, Options.ExtraArgs)
             Info.ArgumentList.Add(Argument)
         Next
         McServerCentralSyncBefore()
@@ -213,10 +216,12 @@ Public Module ModLaunch
             Using Game = Process.Start(Info)
                 McLaunchLoader.Options = Options
                 McLaunchLoader.GameProcess = Game
+                DiscordRichPresenceService.NotifyGameStateChanged()
                 Hint($"已启动 {Instance.Name}", HintType.Green)
                 Game.WaitForExit()
                 McLaunchLoader.GameProcess = Nothing
                 McLaunchLoader.Options = Nothing
+                DiscordRichPresenceService.NotifyGameStateChanged()
                 Logger.Info($"游戏已退出，返回值 {Game.ExitCode}")
             End Using
         Finally
@@ -228,7 +233,7 @@ Public Module ModLaunch
     ''' 读取实例的版本 JSON。有 inheritsFrom 时先读它继承的版本，再把本版本合并上去：
     ''' 同名的项以本版本为准，libraries 与 arguments 接在后面。
     ''' </summary>
-    Private Function McLaunchReadJson(Name As String) As JObject
+    Friend Function McLaunchReadJson(Name As String) As JObject
         Dim Json = JObject.Parse(File.ReadAllText(New McInstance(Name).PathJson))
         If Json("inheritsFrom") Is Nothing Then Return Json
         Dim Merged = McLaunchReadJson(Json("inheritsFrom").ToString)
@@ -239,7 +244,7 @@ Public Module ModLaunch
     ''' <summary>
     ''' 由版本 JSON 拼出 Java 的参数：JVM 参数（含类路径）、主类、游戏参数（离线登录、游戏文件夹），进服时再加上 --server 与 --port。
     ''' </summary>
-    Private Function McLaunchArguments(Instance As McInstance, UserName As String, ServerIp As String) As List(Of String)
+    Private Function McLaunchArguments(Instance As McInstance, UserName As String, ServerIp As String, ExtraArgs As IReadOnlyList(Of String)) As List(Of String)
         Dim Json = McLaunchReadJson(Instance.Name)
         Dim Folder = McFolderSelected
         '类路径：库与游戏本体
@@ -281,6 +286,7 @@ Public Module ModLaunch
         Else
             Arguments.AddRange({"-Djava.library.path=" & Values("natives_directory"), "-cp", Values("classpath")})
         End If
+        Arguments.AddRange(ExtraArgs)
         Arguments.Add(Json("mainClass").ToString)
         If Json("minecraftArguments") IsNot Nothing Then
             Arguments.AddRange(Json("minecraftArguments").ToString.Split(" "c, StringSplitOptions.RemoveEmptyEntries).Select(Fill))
