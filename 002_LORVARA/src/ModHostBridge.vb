@@ -1,4 +1,3 @@
-Imports System.IO
 Imports LORVARA.Core.Link.Discord
 Imports LORVARA.Core.Mcp
 Imports LORVARA.Core.Minecraft.Mod
@@ -27,7 +26,7 @@ Public Module ModHostBridge
         If Not McInstanceList().Contains(Name) Then Return Nothing
         Dim Instance As New McInstance(Name)
         Dim Json = McLaunchReadJson(Name)
-        Dim McVersion = If(JObject.Parse(File.ReadAllText(Instance.PathJson))("inheritsFrom"), Json("id")).ToString
+        Dim McVersion = If(Json("inheritsFrom"), Json("id")).ToString
         Dim Profile = ModLoaderRules.BuildProfile(If(Json("libraries"), New JArray).Select(Function(L) L("name")?.ToString), McVersion)
         Return New InstanceLocation(Name, Instance.PathVersion, Instance.PathIndie, McVersion,
                                     If(Profile.IsKnown, ModLoaderRules.LoaderDisplay(Profile), ""), Profile.Loaders.Values.FirstOrDefault(),

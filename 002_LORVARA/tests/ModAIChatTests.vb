@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Net.Http
-Imports System.Net.Sockets
 Imports System.Text
 Imports MeloongCore
 
@@ -11,10 +10,7 @@ Public Class ModAIChatTests
     ''' 在回环地址上回答一次对话请求，返回收到的请求路径与 Authorization 头。
     ''' </summary>
     Private Shared Async Function ChatAgainst(Status As Integer, Body As String, Deltas As List(Of String), Calls As List(Of AIChatToolCall)) As Task(Of String)
-        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
-        Probe.Start()
-        Dim Port = CType(Probe.LocalEndpoint, IPEndPoint).Port
-        Probe.Stop()
+        Dim Port = ModCloudAccountTests.FreePort()
         Using Listener As New HttpListener
             Listener.Prefixes.Add($"http://127.0.0.1:{Port}/")
             Listener.Start()

@@ -15,8 +15,6 @@ public static class LogWrapper
 
     public static void Trace(string module, string message) => Write("TRA", module, message, null);
 
-    public static void Debug(string module, string message) => Write("DBG", module, message, null);
-
     public static void Info(string module, string message) => Write("INF", module, message, null);
 
     public static void Warn(string module, string message) => Write("WRN", module, message, null);
@@ -26,8 +24,6 @@ public static class LogWrapper
     public static void Error(string module, string message) => Write("ERR", module, message, null);
 
     public static void Error(Exception? ex, string module, string message) => Write("ERR", module, message, ex);
-
-    public static void Fatal(Exception? ex, string module, string message) => Write("FTL", module, message, ex);
 
     private static void Write(string level, string module, string message, Exception? ex)
     {
