@@ -50,12 +50,14 @@ public class McpServerTests : IDisposable
         Write("resourcepacks/pack.zip", [0]);
         Write("options.txt", "renderDistance:12\nfov:0.0\nsoundCategory_master:1.0\nsoundCategory_music:0.5\n"u8.ToArray());
         Write("crash-reports/crash-1.txt", """
-            Description: Ticking entity
+            Description: Unexpected error
             java.lang.NullPointerException: boom
             	at sun.reflect.X.y(X.java)
             	at jdk.internal.A.b(A.java)
             	at cpw.mods.C.d(C.java)
             	at com.example.mymod.Foo.bar(Foo.java:1)
+            -- System Details --
+            	Backend API: OpenGL 4.6 Mesa
             """u8.ToArray());
 
         McpHostBridge.ListInstances = () => ["Fab"];
@@ -269,6 +271,8 @@ public class McpServerTests : IDisposable
         var crash = await Call("lorvara_analyze_crash");
         Assert.Equal(["com.example"], Strings(crash["suspectMods"]));
         Assert.Equal("NullPointerException", (string)crash["exceptionType"]!);
+        // "OpenGL" in the system details and "error" in the description are no GL failure.
+        Assert.DoesNotContain(crash["hints"]!.AsArray(), h => ((string)h!["title"]!).Contains("OpenGL"));
     }
 
     // Job: game control through the host: launch, stop, status.

@@ -54,12 +54,13 @@ public class ModLoaderTests
     {
         var forge = ModLoaderRules.BuildProfile(["cpw.mods:modlauncher:10.0.9", "net.minecraftforge:forge:1.20.1-47.2.0"], "1.20.1");
         Assert.True(ModLoaderRules.LoaderAccepts("META-INF/mods.toml", forge, "forge"));
-        Assert.False(ModLoaderRules.LoaderAccepts("legacy", forge));
+        // mcmod.info is the name ModArchiveReader gives legacy mods: accepted only on legacy Forge.
+        Assert.False(ModLoaderRules.LoaderAccepts("mcmod.info", forge));
         Assert.False(ModLoaderRules.LoaderAccepts("fabric.mod.json", forge));
         Assert.Equal("Forge", ModLoaderRules.LoaderDisplay(forge));
 
         var oldForge = ModLoaderRules.BuildProfile(["net.minecraftforge:forge:1.12.2-14.23.5.2859"], "1.12.2");
-        Assert.True(ModLoaderRules.LoaderAccepts("legacy", oldForge));
+        Assert.True(ModLoaderRules.LoaderAccepts("mcmod.info", oldForge));
         Assert.False(ModLoaderRules.LoaderAccepts("META-INF/mods.toml", oldForge, "forge"));
         Assert.Equal("Forge（旧版）", ModLoaderRules.LoaderDisplay(oldForge));
 
@@ -72,6 +73,7 @@ public class ModLoaderTests
         var fabric = ModLoaderRules.BuildProfile(["net.fabricmc:fabric-loader:0.16.9", "bad"], "1.21.1");
         Assert.True(ModLoaderRules.LoaderAccepts("fabric.mod.json", fabric));
         Assert.False(ModLoaderRules.LoaderAccepts("quilt.mod.json", fabric));
+        Assert.False(ModLoaderRules.LoaderAccepts("mcmod.info", fabric));
         Assert.False(ModLoaderRules.LoaderAccepts("META-INF/mods.toml", fabric));
 
         var lite = ModLoaderRules.BuildProfile(["com.mumfrey:liteloader:1.12.2-SNAPSHOT"], "1.12.2");

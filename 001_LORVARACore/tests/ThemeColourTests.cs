@@ -45,6 +45,8 @@ public class ThemeColourTests
         Assert.Equal(11, LorvaraThemePresets.Match(new LorvaraThemeArgs(230, 60, -5, 0))?.Index);
         Assert.Null(LorvaraThemePresets.Match(new LorvaraThemeArgs(0, 45, 0, 0)));
         Assert.True(LorvaraThemePresets.ByIndex(SessionThemeHue.LuckyPreset)!.IsRandom);
+        // The jester hue is replaced per session too, so a custom colour never matches it.
+        Assert.Null(LorvaraThemePresets.Match(new LorvaraThemeArgs(290, 50, 0, 0)));
         Assert.Equal(SessionThemeHue.Resolve(SessionThemeHue.JesterPreset, 1), SessionThemeHue.Resolve(SessionThemeHue.JesterPreset, 2));
         Assert.Equal(42, SessionThemeHue.Resolve(0, 42));
     }

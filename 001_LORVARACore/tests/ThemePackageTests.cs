@@ -54,6 +54,11 @@ public class ThemePackageTests
         Assert.Throws<ThemePackageException>(() => ThemeXamlPolicy.Validate(Xaml("<Button x:Key=\"b\" />"), "Theme.xaml"));
         Assert.Throws<InvalidDataException>(() => ThemeXamlPolicy.Validate(Xaml("<ImageBrush x:Key=\"i\" ImageSource=\"../evil.png\" />"), "Theme.xaml"));
         Assert.Equal(["img/a.png"], ThemeXamlPolicy.Validate(Xaml("<ImageBrush x:Key=\"i\" ImageSource=\"img/a.png\" />"), "Theme.xaml"));
+        // The attached Storyboard.TargetProperty is checked against the allowed animation targets.
+        Assert.Contains("animation target", Assert.Throws<ThemePackageException>(() => ThemeXamlPolicy.Validate(Xaml(
+            "<Storyboard x:Key=\"s\"><DoubleAnimation Storyboard.TargetProperty=\"(FrameworkElement.Width)\" To=\"10\" Duration=\"0:0:1\" /></Storyboard>"), "Theme.xaml")).Message);
+        // The launcher's controls under the app's assembly (LORVARA) are allowed.
+        Assert.Empty(ThemeXamlPolicy.Validate(Xaml("<l:MyTextBox xmlns:l=\"clr-namespace:LORVARA;assembly=LORVARA\" x:Key=\"t\" />"), "Theme.xaml"));
 
         static byte[] Merge(string other) => Xaml($"<ResourceDictionary.MergedDictionaries><ResourceDictionary Source=\"{other}\" /></ResourceDictionary.MergedDictionaries>");
         var cycle = new Dictionary<string, byte[]> { ["a.xaml"] = Merge("b.xaml"), ["b.xaml"] = Merge("a.xaml") };

@@ -155,7 +155,7 @@ public static class CrashLogAnalyzer
         if (text.Contains("Pixel format not accelerated", StringComparison.Ordinal)
             || text.Contains("Failed to create window", StringComparison.Ordinal)
             || text.Contains("GLFW error", StringComparison.Ordinal)
-            || (text.Contains("OpenGL", StringComparison.Ordinal) && text.Contains("error", StringComparison.OrdinalIgnoreCase)))
+            || text.Split('\n').Any(l => l.Contains("OpenGL", StringComparison.Ordinal) && l.Contains("error", StringComparison.OrdinalIgnoreCase)))
         {
             Add("error", "显卡 / OpenGL 初始化失败",
                 "游戏窗口创建不出来，一般是显卡驱动过旧、缺少 OpenGL 支持，或者在远程桌面/虚拟机里跑。",

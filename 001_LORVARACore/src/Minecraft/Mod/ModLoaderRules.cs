@@ -26,7 +26,7 @@ public static class ModLoaderRules
                 _ => (loaders.ContainsKey("forge") && !IsLegacyForge(profile))
                      || (loaders.ContainsKey("neoforge") && NeoModernMetadata(profile) != true)
             },
-            "legacy" => IsLegacyForge(profile),
+            "mcmod.info" => IsLegacyForge(profile),
             "litemod.json" => loaders.ContainsKey("liteloader"),
             _ => true
         };

@@ -56,7 +56,7 @@ public static class LorvaraThemePresets
         Hidden =
         [
             new LorvaraThemePreset(5, "玄素黑", new LorvaraThemeArgs(225, 10, -20, 0, TopbarLightTriple: new[] { 25, 15, 25 })),
-            new LorvaraThemePreset(13, "滑稽彩", new LorvaraThemeArgs(290, 50, 0, 0, TopbarHueTriple: new[] { -30, 10, 50 })),
+            new LorvaraThemePreset(13, "滑稽彩", new LorvaraThemeArgs(290, 50, 0, 0, TopbarHueTriple: new[] { -30, 10, 50 }), IsRandom: true),
             new LorvaraThemePreset(6, "铁杆粉", new LorvaraThemeArgs(345, 70, 15, 0)),
             new LorvaraThemePreset(7, "神秘紫", new LorvaraThemeArgs(285, 50, 0, 0)),
             new LorvaraThemePreset(12, "欧皇彩", new LorvaraThemeArgs(0, 45, 0, 0, TopbarWide: true), IsRandom: true),

@@ -83,10 +83,10 @@ public sealed class ThemeResourceLoader
             if (!attribute.Value.TrimStart().StartsWith('{')) attribute.Value = ThemeFilePaths.Dependency(path, attribute.Value);
         foreach (XAttribute attribute in document.Descendants().Attributes().Where(attribute => attribute.Name.LocalName == "FontFamily" && attribute.Value.Contains('#')))
         { int split = attribute.Value.IndexOf('#'); attribute.Value = ThemeFilePaths.Dependency(path, attribute.Value[..split]) + attribute.Value[split..]; }
-        foreach (XAttribute attribute in document.Descendants().Attributes().Where(attribute => attribute.IsNamespaceDeclaration && attribute.Value == "clr-namespace:LORVARA.Controls")) attribute.Value = "clr-namespace:LORVARA;assembly=Plain Craft Launcher 2";
+        foreach (XAttribute attribute in document.Descendants().Attributes().Where(attribute => attribute.IsNamespaceDeclaration && attribute.Value == "clr-namespace:LORVARA.Controls")) attribute.Value = "clr-namespace:LORVARA;assembly=LORVARA";
         // Remap every legacy control element to the launcher assembly.
         foreach (XElement element in document.Descendants().Where(element => element.Name.NamespaceName == "clr-namespace:LORVARA.Controls"))
-            element.Name = XName.Get(element.Name.LocalName, "clr-namespace:LORVARA;assembly=Plain Craft Launcher 2");
+            element.Name = XName.Get(element.Name.LocalName, "clr-namespace:LORVARA;assembly=LORVARA");
         // Recursively inline every merged dictionary that names a Source.
         foreach (XElement mergedDictionary in document.Descendants(ThemeXamlPolicy.Presentation + "ResourceDictionary").Where(element => element.Attribute(XName.Get("Source")) is not null).ToArray())
         {

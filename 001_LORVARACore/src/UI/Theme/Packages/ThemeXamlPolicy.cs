@@ -173,7 +173,7 @@ public static class ThemeXamlPolicy
                 if (property == "RoutedEvent" && value is not ("FrameworkElement.Loaded" or "Loaded")) Fail(attr, file, "Only the visual Loaded event can start a storyboard.");
                 if (property is "TargetType" or "DataType") ValidateTypeName(value, element, attr, file);
                 if (property == "Property") ValidateMember(value, element, file);
-                if (property == "TargetProperty") ValidateAnimationTarget(value, element, attr, file);
+                if (property is "TargetProperty" or "Storyboard.TargetProperty") ValidateAnimationTarget(value, element, attr, file);
                 // NaN and infinity fail through IsFinite.
                 if ((property == "BlurRadius" || property == "Radius") && double.TryParse(value, out var blurRadius)
                     && (!double.IsFinite(blurRadius) || blurRadius < 0 || blurRadius > 64))
@@ -200,7 +200,7 @@ public static class ThemeXamlPolicy
     {
         string name = element.Name.LocalName;
         if (element.Name.NamespaceName == ThemeNamespace && name == "ThemePresenter") return;
-        if ((element.Name.NamespaceName == LauncherNamespace || element.Name.NamespaceName == "clr-namespace:LORVARA;assembly=Plain Craft Launcher 2") && name == "MyTextBox") return;
+        if ((element.Name.NamespaceName == LauncherNamespace || element.Name.NamespaceName == "clr-namespace:LORVARA;assembly=LORVARA") && name == "MyTextBox") return;
         // A small abstract-property Resources allowlist is valid XAML and
         // avoids making the full window resource set a sharing requirement.
         if (element.Name.NamespaceName == "clr-namespace:System;assembly=mscorlib" && name is "Double" or "Int32" or "Boolean") return;
@@ -211,7 +211,7 @@ public static class ThemeXamlPolicy
         if (parts.Length > 2) Fail(element, file, "Invalid property element.");
         if (parts.Length == 2) ValidateMember(parts[1], element, file);
     }
-    private static bool IsNamespace(string value) => value == Presentation.NamespaceName || value == Xaml.NamespaceName || value == ThemeNamespace || value == LauncherNamespace || value == "clr-namespace:LORVARA;assembly=Plain Craft Launcher 2" || value == "clr-namespace:System;assembly=mscorlib";
+    private static bool IsNamespace(string value) => value == Presentation.NamespaceName || value == Xaml.NamespaceName || value == ThemeNamespace || value == LauncherNamespace || value == "clr-namespace:LORVARA;assembly=LORVARA" || value == "clr-namespace:System;assembly=mscorlib";
     private static void ValidateMember(string value, XElement owner, string file)
     {
         var parts = value.Split('.');
@@ -275,7 +275,7 @@ public static class ThemeXamlPolicy
         bool allowed = parts.Length <= 2
             && ((ns == Presentation && (VisualTypes.Contains(localName) || localName is "TextBox" or "ComboBox" or "ComboBoxItem" or "ContentControl" or "TextBlock"))
                 || (ns?.NamespaceName == ThemeNamespace && localName == "ThemePresenter")
-                || ((ns?.NamespaceName == LauncherNamespace || ns?.NamespaceName == "clr-namespace:LORVARA;assembly=Plain Craft Launcher 2") && HostTypes.Contains(localName)));
+                || ((ns?.NamespaceName == LauncherNamespace || ns?.NamespaceName == "clr-namespace:LORVARA;assembly=LORVARA") && HostTypes.Contains(localName)));
         if (!allowed) Fail(location, file, $"Unsupported theme target type: {trimmed}");
     }
 
