@@ -1,4 +1,5 @@
 using System.Net;
+using System.Net.NetworkInformation;
 using System.Net.Sockets;
 using LORVARA.Core.App.Configuration;
 using LORVARA.Core.Link.Ipv6Direct;
@@ -42,9 +43,10 @@ public class Ipv6LinkTests
             text => Assert.False(Ipv6AddressDetector.IsRoutableGlobalIpv6(IPAddress.Parse(text))));
     }
 
-    // Job: IPv6 direct link. Host and guest on ::1 (the detector finds no public address here): bytes written to
-    // the guest's proxy cross the tunnel to the host's Minecraft port and come back, the guest announces its proxy
-    // on the LAN (pointed at loopback here), and a disconnected guest's ack is refused.
+    // Job: IPv6 direct link. Host and guest on ::1 (the detector finds no public address here): the guest announces
+    // its proxy on the LAN (pointed at this machine's own LAN address, or loopback where it has none), bytes written
+    // to the announced address and port cross the tunnel to the host's Minecraft port and come back, other machines
+    // are refused, and a disconnected guest's ack is refused.
     [Fact]
     public async Task Link_ProxyReachesHostServer_DisconnectRevokesAck()
     {
@@ -56,7 +58,10 @@ public class Ipv6LinkTests
             var stream = client.GetStream();
             await stream.CopyToAsync(stream);
         });
-        using var lan = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0));
+        var own = NetworkInterface.GetAllNetworkInterfaces().Where(n => n.OperationalStatus == OperationalStatus.Up)
+            .SelectMany(n => n.GetIPProperties().UnicastAddresses).Select(u => u.Address)
+            .FirstOrDefault(a => a.AddressFamily == AddressFamily.InterNetwork && !IPAddress.IsLoopback(a)) ?? IPAddress.Loopback;
+        using var lan = new UdpClient(new IPEndPoint(own, 0));
         ConfigService.TrySetValue("LinkLanAnnounceEndpoint", lan.Client.LocalEndPoint!.ToString());
         try
         {
@@ -65,11 +70,15 @@ public class Ipv6LinkTests
             await using var guest = Ipv6GuestSession.Start(IPAddress.IPv6Loopback, invite);
             Assert.True(host.TryAcceptGuestAck(guest.AckCode, out var message), message);
 
+            var announce = await lan.ReceiveAsync().WaitAsync(TimeSpan.FromSeconds(10));
+            Assert.Equal($"[AD]{guest.LocalProxyPort}[/AD]", System.Text.Encoding.UTF8.GetString(announce.Buffer).Split("[/MOTD]")[1]);
+
             var sent = new byte[100_000];
             Random.Shared.NextBytes(sent);
             using (var tcp = new TcpClient())
             {
-                await tcp.ConnectAsync(IPAddress.Loopback, guest.LocalProxyPort);
+                // The game joins the address the announcement came from.
+                await tcp.ConnectAsync(announce.RemoteEndPoint.Address, guest.LocalProxyPort);
                 var stream = tcp.GetStream();
                 var write = stream.WriteAsync(sent).AsTask();
                 var received = new byte[sent.Length];
@@ -77,9 +86,7 @@ public class Ipv6LinkTests
                 await write;
                 Assert.Equal(sent, received);
             }
-
-            var announce = await lan.ReceiveAsync().WaitAsync(TimeSpan.FromSeconds(10));
-            Assert.Equal($"[AD]{guest.LocalProxyPort}[/AD]", System.Text.Encoding.UTF8.GetString(announce.Buffer).Split("[/MOTD]")[1]);
+            Assert.False(TunnelBridgeHelper.IsLocalProxyClient(IPAddress.Parse("198.51.100.7")));
 
             var peer = Assert.Single(host.GetPeers());
             Assert.True(await host.DisconnectPeerAsync(peer.VirtualId));

@@ -1,4 +1,5 @@
 using System.Net;
+using System.Net.NetworkInformation;
 using System.Net.Sockets;
 using LORVARA.Core.Logging;
 
@@ -42,15 +43,23 @@ internal static class TunnelBridgeHelper
         return new IPEndPoint(new IPAddress(address.GetAddressBytes()), endpoint.Port);
     }
 
+    /// <summary>
+    /// Listens on every IPv4 address: the game joins the address the LAN announcement came from,
+    /// which is this machine's LAN address. IsLocalProxyClient keeps other machines out.
+    /// </summary>
     public static TcpListener BindRandomLocalTcpListener()
     {
-        var listener = new TcpListener(IPAddress.Loopback, 0);
+        var listener = new TcpListener(IPAddress.Any, 0);
         listener.Start();
         return listener;
     }
 
-    public static bool IsLocalProxyClient(IPAddress address) =>
-        IPAddress.IsLoopback(address.IsIPv4MappedToIPv6 ? address.MapToIPv4() : address);
+    public static bool IsLocalProxyClient(IPAddress address)
+    {
+        address = address.IsIPv4MappedToIPv6 ? address.MapToIPv4() : address;
+        return IPAddress.IsLoopback(address) || NetworkInterface.GetAllNetworkInterfaces()
+            .Any(n => n.GetIPProperties().UnicastAddresses.Any(u => u.Address.Equals(address)));
+    }
 
     /// <summary>
     /// Copies both ways until both are done. TCP end of file closes the reliable stream; the end of
