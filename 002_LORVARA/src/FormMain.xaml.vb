@@ -49,7 +49,7 @@ Public Class FormMain
     ''' <summary>当前右侧的页面。</summary>
     Public PageRight As MyPageRight = Nothing
     Private FrmOtherLeft As PageOtherLeft = Nothing
-    Private FrmAIChat As PageAIChat = Nothing
+    Public FrmAIChat As PageAIChat = Nothing
     Private FrmSetupLeft As PageSetupLeft = Nothing
 
     ''' <summary>当前左侧的页面。</summary>
@@ -60,7 +60,6 @@ Public Class FormMain
     End Property
 
     Private Sub FormMain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        PageSetupUI.HiddenRefresh()
         PageChange(PageType.Launch)
     End Sub
 

@@ -56,6 +56,8 @@ Public Module ModHostBridge
             Failure = McLoginAble(McLoginInput())
         End If
         If Not String.IsNullOrEmpty(Failure) Then Return Task.FromResult(Of Object)(New Dictionary(Of String, Object) From {{"ok", False}, {"error", Failure}})
+        ' 像启动页那样先选中它，启动前后同步的就是这个实例的 servers.dat
+        Settings.Set("LaunchInstance", Resolved)
         McLaunchStart(New McLaunchOptions With {.Instance = New McInstance(Resolved), .ExtraArgs = ExtraArgs})
         Return Task.FromResult(Of Object)(New Dictionary(Of String, Object) From {{"ok", True}, {"instance", Resolved}, {"message", "已开始启动，稍后用 lorvara_game_status 确认。"}})
     End Function

@@ -37,6 +37,7 @@ Public Class PageAIChat
         ' The welcome is shown once per page instance. Clearing the chat adds it again.
         If IsFirstEnter Then
             IsFirstEnter = False
+            PageSetupUI.HiddenRefresh()
             AddWelcomeMessage()
             RefreshStatus()
         End If

@@ -5,13 +5,15 @@ Namespace LORVARA
 Public Class PageSetupUI
 
     ''' <summary>
-    ''' 按 UiHiddenAI 显示或隐藏 AI 标签；正在 AI 标签时隐藏它会回到启动标签。
+    ''' 按 UiHiddenAI 显示或隐藏 AI 页的 聊天/网页 切换，隐藏时回到聊天视图；AI 页还没显示过时什么也不做。
     ''' </summary>
     Public Shared Sub HiddenRefresh()
-        If FrmMain Is Nothing Then Return
+        Dim Page = FrmMain?.FrmAIChat
+        If Page Is Nothing Then Return
         Dim Hidden = Settings.Get(Of Boolean)("UiHiddenAI")
-        FrmMain.BtnTitleSelect5.Visibility = If(Hidden, Visibility.Collapsed, Visibility.Visible)
-        If Hidden AndAlso FrmMain.PageCurrent = FormMain.PageType.AI Then FrmMain.PageChange(FormMain.PageType.Launch)
+        Page.BtnTabChat.Visibility = If(Hidden, Visibility.Collapsed, Visibility.Visible)
+        Page.BtnTabWeb.Visibility = Page.BtnTabChat.Visibility
+        If Hidden Then Page.BtnTabChat.SetChecked(True, False, False)
     End Sub
 
 End Class

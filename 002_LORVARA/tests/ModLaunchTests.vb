@@ -1,11 +1,13 @@
 Imports System.Threading
+Imports LORVARA.Core.Mcp
 Imports MeloongCore
 
 Namespace LORVARA.Tests
 <Collection("LaunchFolder")>
 Public Class ModLaunchTests
 
-    ' Job: 启动游戏：由版本 JSON（含 inheritsFrom）拼出 Java 命令并运行，启动前后同步服务器列表，运行中不再启动第二次
+    ' Job: 启动游戏：由版本 JSON（含 inheritsFrom）拼出 Java 命令并运行，启动前后同步服务器列表，运行中不再启动第二次；
+    ' MCP 启动没选中的实例时，同步的是这个实例的 servers.dat
     <Fact>
     Public Sub LaunchStart_RunsJavaFromVersionJson_SyncsAroundGame()
         Using Mc As New TestMinecraftFolder
@@ -44,6 +46,15 @@ Public Class ModLaunchTests
             Assert.Equal(File.ReadAllBytes(Expected), File.ReadAllBytes(Path.Combine(GameDir, "seen.dat")))
             Assert.Equal({"play.example"}, McServerCentralLoad().Select(Function(E) E(1)))
             Assert.Null(McLaunchLoader.GameProcess)
+
+            Settings.Set("LaunchInstance", "1.20.1")
+            McServerSaveFile(NextDat, New List(Of String()) From {New String() {"又加的", "more.example"}})
+            McServerSaveFile(Expected, McServerCentralLoad())
+            HostBridgeSet()
+            McpHostBridge.LaunchGameAsync.Invoke("fabric", Array.Empty(Of String)()).Wait()
+            Assert.True(SpinWait.SpinUntil(Function() McLaunchLoader.State = LoadState.Waiting, 15000))
+            Assert.Equal(File.ReadAllBytes(Expected), File.ReadAllBytes(Path.Combine(GameDir, "seen.dat")))
+            Assert.Equal({"more.example"}, McServerCentralLoad().Select(Function(E) E(1)))
         End Using
     End Sub
 
