@@ -136,8 +136,12 @@ Public Module ModLaunch
         End Get
     End Property
 
-    ''' <summary>选中的是否为基岩版。这一版没有选择基岩版的地方，总是 False。</summary>
-    Public ReadOnly IsBedrockSelected As Boolean = False
+    ''' <summary>选中的是否为基岩版：启动页选了标签为 BedrockTag 的一项。</summary>
+    Public ReadOnly Property IsBedrockSelected As Boolean
+        Get
+            Return CStr(Settings.Get("LaunchInstance")) = BedrockTag
+        End Get
+    End Property
 
 #End Region
 

@@ -12,6 +12,7 @@ Public Class PageLaunchLeft
             For Each InstanceName In McInstanceList()
                 ComboInstance.Items.Add(New MyComboBoxItem With {.Content = InstanceName, .Tag = InstanceName})
             Next
+            If BedrockGetInfo().Installed Then ComboInstance.Items.Add(New MyComboBoxItem With {.Content = BedrockDisplayName(), .Tag = BedrockTag})
         Finally
             AniControlEnabled -= 1
         End Try
@@ -19,6 +20,10 @@ Public Class PageLaunchLeft
     End Sub
 
     Private Sub BtnLaunch_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnLaunch.Click
+        If IsBedrockSelected Then
+            BedrockLaunch()
+            Exit Sub
+        End If
         If McInstanceSelected Is Nothing Then
             Hint("请先选择一个实例", HintType.Red)
             Exit Sub

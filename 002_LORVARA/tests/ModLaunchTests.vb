@@ -7,7 +7,7 @@ Namespace LORVARA.Tests
 Public Class ModLaunchTests
 
     ' Job: 启动游戏：由版本 JSON（含 inheritsFrom）拼出 Java 命令并运行，启动前后同步服务器列表，运行中不再启动第二次；
-    ' MCP 启动没选中的实例时，同步的是这个实例的 servers.dat
+    ' MCP 启动没选中的实例时，同步的是这个实例的 servers.dat；启动页选了基岩版一项时 IsBedrockSelected，没有 Java 版实例
     <Fact>
     Public Sub LaunchStart_RunsJavaFromVersionJson_SyncsAroundGame()
         Using Mc As New TestMinecraftFolder
@@ -55,6 +55,10 @@ Public Class ModLaunchTests
             Assert.True(SpinWait.SpinUntil(Function() McLaunchLoader.State = LoadState.Waiting, 15000))
             Assert.Equal(File.ReadAllBytes(Expected), File.ReadAllBytes(Path.Combine(GameDir, "seen.dat")))
             Assert.Equal({"more.example"}, McServerCentralLoad().Select(Function(E) E(1)))
+
+            Settings.Set("LaunchInstance", BedrockTag)
+            Assert.True(IsBedrockSelected)
+            Assert.Null(McInstanceSelected)
         End Using
     End Sub
 
