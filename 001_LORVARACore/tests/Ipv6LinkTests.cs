@@ -43,6 +43,18 @@ public class Ipv6LinkTests
             text => Assert.False(Ipv6AddressDetector.IsRoutableGlobalIpv6(IPAddress.Parse(text))));
     }
 
+    // Job: IPv6 direct link. A peer disposed while a write waits on a full window (the remote went silent) ends the write.
+    [Fact]
+    public async Task Link_PeerDisposedWhileWindowFull_EndsPendingWrite()
+    {
+        var peer = new UdpReliablePeer(1, TunnelSecret.Create(), new byte[8], true, _ => ValueTask.CompletedTask);
+        var write = peer.OpenStream().WriteAsync(new byte[UdpReliablePeer.MaxChunkSize * 65], CancellationToken.None);
+        await Task.Delay(200);
+        Assert.False(write.IsCompleted);
+        await peer.DisposeAsync();
+        await Assert.ThrowsAsync<ObjectDisposedException>(() => write.WaitAsync(TimeSpan.FromSeconds(5)));
+    }
+
     // Job: IPv6 direct link. Host and guest on ::1 (the detector finds no public address here): the guest announces
     // its proxy on the LAN (pointed at this machine's own LAN address, or loopback where it has none), bytes written
     // to the announced address and port cross the tunnel to the host's Minecraft port and come back, other machines

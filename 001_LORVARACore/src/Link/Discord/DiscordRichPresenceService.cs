@@ -24,6 +24,8 @@ public sealed class DiscordRichPresenceService : GeneralService {
   private static long _nextConnectAttemptTicks;
   private static bool _paused;
   private static string? _lastDropReason;
+  // Timer ticks and the refresh/game-state calls run on different threads; one tick runs at a time.
+  private static readonly object _TickLock = new();
 
   private static string _status = "未启用";
 
@@ -90,11 +92,13 @@ public sealed class DiscordRichPresenceService : GeneralService {
   }
 
   private static void _Tick(object? state) {
-    try {
-      _TickCore();
-    }
-    catch (Exception ex) {
-      _SetStatus($"异常：{ex.Message}");
+    lock (_TickLock) {
+      try {
+        _TickCore();
+      }
+      catch (Exception ex) {
+        _SetStatus($"异常：{ex.Message}");
+      }
     }
   }
 

@@ -494,15 +494,20 @@ public sealed class UdpReliablePeer : IAsyncDisposable
         }
 
         /// <summary>
-        /// Drops unacknowledged packets without sending Close, and ends pending reads.
+        /// Drops unacknowledged packets without sending Close, returns their window slots so a
+        /// waiting write wakes and fails, and ends pending reads.
         /// </summary>
         internal void ForceClose()
         {
+            int held;
             lock (_sendLock)
             {
                 _localClosed = true;
+                held = _unacked.Values.Count(p => !p.IsClose);
                 _unacked.Clear();
             }
+            if (held > 0)
+                _windowSignal.Release(held);
             _incomingChunks.Writer.TryComplete();
         }
 
