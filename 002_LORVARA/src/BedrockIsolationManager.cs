@@ -185,7 +185,9 @@ internal sealed class BedrockIsolationManager
             }
             Directory.Move(backup, shared);
         }
-        else if (BedrockFileSystem.Exists(shared)) return false;
+        // With no backup, a plain shared folder is the untouched data (for example when Apply
+        // failed before moving it), so only the record is left to remove.
+        else if (BedrockFileSystem.Exists(shared) && !Directory.Exists(shared)) return false;
         // The record is deleted only after a full restore, so a failed restore can be retried.
         File.Delete(shared + MarkerSuffix);
         return true;

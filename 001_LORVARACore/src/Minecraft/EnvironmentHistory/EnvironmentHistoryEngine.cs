@@ -957,7 +957,7 @@ public sealed class EnvironmentHistoryEngine
             // sees a finished transaction and only removes the folder instead of rolling it back.
             transaction.Complete = true;
             EnvironmentHistoryPaths.WriteJsonAtomic(transactionPath, transaction);
-            Directory.Delete(folder, true);
+            EnvironmentHistoryPaths.TryDeleteDirectory(folder);
         }
         catch (Exception ex)
         {

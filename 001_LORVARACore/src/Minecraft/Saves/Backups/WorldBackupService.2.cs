@@ -94,7 +94,8 @@ public sealed partial class WorldBackupService {
                 _host.NotifyChanged();
                 progress?.Invoke(1);
                 return undo;
-            } catch (Exception ex) when (ex is not OperationCanceledException) {
+            } catch (Exception ex) when (ex is not OperationCanceledException && !journal) {
+                // A restore whose journal is marked complete is committed and is never rolled back.
                 if (TryRollback(saves, stage, previous, worldFolder, moved, installed)) {
                     // After a successful rollback an incomplete journal is removed. A failed
                     // rollback keeps the journal and both folders.
@@ -172,9 +173,10 @@ public sealed partial class WorldBackupService {
             }
             if (Directory.Exists(previous)) {
                 if (Directory.Exists(worldFolder)) {
-                    if (!string.IsNullOrEmpty(record.Undo) && Directory.Exists(
-                        Safe(store, $"points/{record.Undo}")))
-                        MatchTree(worldFolder, ReadManifest(gameFolder, record.Undo), token);
+                    // The world here is the installed point, so it is compared with that point.
+                    if (!string.IsNullOrEmpty(record.Point) && Directory.Exists(
+                        Safe(store, $"points/{record.Point}")))
+                        MatchTree(worldFolder, ReadManifest(gameFolder, record.Point), token);
                     TryDeleteTree(saves, stage);
                     Directory.Move(worldFolder, stage);
                 }
