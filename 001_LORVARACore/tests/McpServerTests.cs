@@ -103,10 +103,11 @@ public class McpServerTests : IDisposable
         return stream.ToArray();
     }
 
-    private async Task<(HttpStatusCode Status, JsonNode? Body)> Post(object body, string? token = "t")
+    private async Task<(HttpStatusCode Status, JsonNode? Body)> Post(object body, string? token = "t", string? origin = null)
     {
         using var request = new HttpRequestMessage(HttpMethod.Post, _endpoint) { Content = JsonContent.Create(body) };
         if (token != null) request.Headers.Add("Authorization", "Bearer " + token);
+        if (origin != null) request.Headers.Add("Origin", origin);
         using var response = await Http.SendAsync(request);
         var text = await response.Content.ReadAsStringAsync();
         return (response.StatusCode, text.Length > 0 ? JsonNode.Parse(text) : null);
@@ -304,12 +305,18 @@ public class McpServerTests : IDisposable
         Assert.Equal((true, 32), ((bool)status["running"]!, (int)status["toolCount"]!));
     }
 
-    // Job: refusals: no or wrong token gives 401, a write tool with AllowWrite off is an error, a protected key is not set.
+    // Job: refusals: no or wrong token gives 401, a page of another site gets 403 even without a token set,
+    // a write tool with AllowWrite off is an error, a protected key is not set.
     [Fact]
     public async Task Refusals_TokenWritePermissionProtectedKey()
     {
         Assert.Equal(HttpStatusCode.Unauthorized, (await Post(Rpc("tools/list"), token: null)).Status);
         Assert.Equal(HttpStatusCode.Unauthorized, (await Post(Rpc("tools/list"), token: "x")).Status);
+
+        ConfigService.TrySetValue("McpToken", "");
+        Assert.Equal(HttpStatusCode.Forbidden, (await Post(Rpc("tools/list"), token: null, origin: "https://example.com")).Status);
+        Assert.Equal(HttpStatusCode.OK, (await Post(Rpc("tools/list"), token: null, origin: new Uri(_endpoint).GetLeftPart(UriPartial.Authority))).Status);
+        Assert.Equal(HttpStatusCode.OK, (await Post(Rpc("tools/list"), token: null)).Status);
 
         Assert.False((bool)(await Call("lorvara_config_set", new { key = "McpAllowGameControl", value = "false" }))["ok"]!);
         Assert.True(App.Config.Mcp.AllowGameControl);

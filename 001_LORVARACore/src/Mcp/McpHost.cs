@@ -97,6 +97,7 @@ public sealed class McpHost : HttpServer
     /// <summary>服务端从不主动推送，按规范回 405 比回空白页更明确。</summary>
     private Task<HttpRouteResponse> HandleGetAsync(HttpListenerRequest request)
     {
+        if (!IsLocalOrigin(request)) return Task.FromResult(Forbidden());
         if (!Authorize(request)) return Task.FromResult(Unauthorized());
         return Task.FromResult(Json(new Dictionary<string, object>
         {
@@ -108,6 +109,7 @@ public sealed class McpHost : HttpServer
 
     private async Task<HttpRouteResponse> HandlePostAsync(HttpListenerRequest request)
     {
+        if (!IsLocalOrigin(request)) return Forbidden();
         if (!Authorize(request)) return Unauthorized();
         Interlocked.Increment(ref _requestCount);
 
@@ -500,6 +502,16 @@ public sealed class McpHost : HttpServer
         return TokenEquals(provided, options.Token);
     }
 
+    /// <summary>
+    /// 浏览器发出的跨站请求都带 Origin 头：只放行本机回环地址上的页面，其他网站一律拒绝，
+    /// 否则没设口令时任何网页都能调用写文件、控制游戏的工具。curl 和 AI 客户端不带 Origin，照常放行。
+    /// </summary>
+    private static bool IsLocalOrigin(HttpListenerRequest request)
+    {
+        var origin = request.Headers["Origin"];
+        return string.IsNullOrEmpty(origin) || (Uri.TryCreate(origin, UriKind.Absolute, out var uri) && uri.IsLoopback);
+    }
+
     private static string? ExtractToken(HttpListenerRequest request)
     {
         var auth = request.Headers["Authorization"];
@@ -544,6 +556,15 @@ public sealed class McpHost : HttpServer
             ["ok"] = false,
             ["error"] = "访问口令不正确。请在请求头带上 Authorization: Bearer <口令>，或 X-Mcp-Token。出于安全考虑，不支持用 ?token= 查询参数传递口令。"
         }, HttpStatusCode.Unauthorized);
+    }
+
+    private static HttpRouteResponse Forbidden()
+    {
+        return Json(new Dictionary<string, object>
+        {
+            ["ok"] = false,
+            ["error"] = "拒绝了来自其他网站的浏览器请求：MCP 服务只接受本机程序和本机页面的访问。"
+        }, HttpStatusCode.Forbidden);
     }
 
     private static HttpRouteResponse JsonRpcError(JsonNode? id, int code, string message)

@@ -34,10 +34,11 @@ public sealed record ModFileEntry
     public DateTime Modified { get; init; }
     public JarMetadata? Metadata { get; init; }
     /// <summary>
-    /// Uses the file name when ModId is null, empty or whitespace, dropping the extension and every
-    /// ".disabled" in any case, so "Foo.DISABLED.jar" becomes "Foo".
+    /// Uses the file name when ModId is null, empty or whitespace, dropping a trailing ".disabled" or
+    /// ".old", the extension and every ".disabled" in any case, so "Foo.DISABLED.jar" and
+    /// "Foo.jar.disabled" both become "Foo".
     /// </summary>
     public string Identity => string.IsNullOrWhiteSpace(Metadata?.ModId)
-        ? Path.GetFileNameWithoutExtension(FileName).Replace(".disabled", "", StringComparison.OrdinalIgnoreCase)
+        ? Path.GetFileNameWithoutExtension(ModDirectoryScanner.StripDisabledSuffix(FileName)).Replace(".disabled", "", StringComparison.OrdinalIgnoreCase)
         : Metadata.ModId;
 }

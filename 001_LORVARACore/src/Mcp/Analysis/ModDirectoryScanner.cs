@@ -51,7 +51,8 @@ public static class ModDirectoryScanner
         // this to report a missing folder as info.
         if (!Directory.Exists(directory)) return result;
 
-        var option = recursive ? SearchOption.AllDirectories : SearchOption.TopDirectoryOnly;
+        // Subfolders that cannot be read are skipped while the lazy enumeration runs; hidden files still count.
+        var option = new EnumerationOptions { RecurseSubdirectories = recursive, IgnoreInaccessible = true, AttributesToSkip = 0 };
         IEnumerable<string> files;
         try
         {

@@ -41,7 +41,7 @@ public static class ModJarReader
                    ?? ReadForgeToml(archive, "META-INF/mods.toml", "Forge")
                    ?? ReadMcModInfo(archive)
                    ?? ReadLiteLoader(archive)
-                   ?? ReadPackMeta(archive)
+                   ?? ReadPackMeta(archive, jarPath)
                    ?? ReadVersionJson(archive)
                    ?? ReadManifest(archive);
         }
@@ -139,7 +139,7 @@ public static class ModJarReader
         string modId = "", name = "", version = "", description = "", authors = "";
         var depends = new List<string>();
         var section = "";
-        // 依赖表里 modId 写在 versionRange、mandatory 前面，整张表读完才能记下；mandatory=false 的可选依赖不记。
+        // 依赖表里 modId 写在 versionRange、mandatory 前面，整张表读完才能记下；mandatory=false（NeoForge 写 type 不是 required）的依赖不记。
         string depId = "", depRange = "";
         var depMandatory = true;
 
@@ -166,6 +166,7 @@ public static class ModJarReader
                     case "modId": depId = v; break;
                     case "versionRange": depRange = v; break;
                     case "mandatory": depMandatory = v != "false"; break;
+                    case "type": depMandatory = v.Equals("required", StringComparison.OrdinalIgnoreCase); break;
                 }
             }
         }
@@ -193,9 +194,9 @@ public static class ModJarReader
                 {
                     buffer.Append(' ').Append(line.Substring(0, line.IndexOf("\"\"\"", StringComparison.Ordinal)));
                     var value = buffer.ToString().Trim();
-                    // Only a multi-line description is kept; other triple-quoted values are read
-                    // past and dropped.
-                    if (multiKey == "description") description = value;
+                    // Only a multi-line description is kept, by the same table and first-value rule
+                    // as Assign; other triple-quoted values are read past and dropped.
+                    if (multiKey == "description") Assign(multiKey, value);
                     inMulti = false;
                     buffer.Clear();
                 }
@@ -318,7 +319,7 @@ public static class ModJarReader
         };
     }
 
-    private static JarMetadata? ReadPackMeta(ZipArchive archive)
+    private static JarMetadata? ReadPackMeta(ZipArchive archive, string path)
     {
         var text = ReadEntry(archive, "pack.mcmeta");
         if (text is null) return null;
@@ -333,7 +334,8 @@ public static class ModJarReader
 
         return new JarMetadata
         {
-            Name = Path.GetFileNameWithoutExtension(archive.Entries.FirstOrDefault()?.FullName ?? ""),
+            // A pack is named by its archive file, without a disabled suffix or the extension.
+            Name = Path.GetFileNameWithoutExtension(ModDirectoryScanner.StripDisabledSuffix(path)),
             Description = description,
             Loader = hasShaders ? "Shader" : "ResourcePack",
             Source = "pack.mcmeta"

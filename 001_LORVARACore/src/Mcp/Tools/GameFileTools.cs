@@ -269,8 +269,10 @@ internal static class GameFileTools {
 
                 long raw = 0;
                 var skipped = 0;
+                var created = false;
                 try {
                     using var zip = System.IO.Compression.ZipFile.Open(zipPath, System.IO.Compression.ZipArchiveMode.Create);
+                    created = true;
                     foreach (var save in targets) {
                         var name = Path.GetFileName(save);
                         foreach (var file in Directory.EnumerateFiles(save, "*", SearchOption.AllDirectories)) {
@@ -291,8 +293,9 @@ internal static class GameFileTools {
                 }
                 catch (Exception ex) {
                     // The archive was disposed when the try block was left, so its handle is
-                    // closed and the partial zip can be removed.
-                    try { File.Delete(zipPath); } catch (Exception) { /* ignore */ }
+                    // closed and the partial zip can be removed. A zip that was already there
+                    // (same save and second) is another backup and stays.
+                    if (created) try { File.Delete(zipPath); } catch (Exception) { /* ignore */ }
                     return Task.FromResult<object>(McpResults.Error($"打包存档失败：{ex.Message}", "游戏运行中会占用 region 文件，先 lorvara_stop_game 再试。"));
                 }
 
@@ -420,7 +423,7 @@ internal static class GameFileTools {
                 var expectedHash = args.Str("sha256", "").Trim();
                 try {
                     using var response = await HttpRequest.Create(url)
-                        .SendAsync(null, true, true, HttpCompletionOption.ResponseContentRead, 3, token)
+                        .SendAsync(null, true, true, HttpCompletionOption.ResponseHeadersRead, 3, token)
                         .ConfigureAwait(false);
                     if (!response.IsSuccessStatusCode)
                         return McpResults.Error($"下载失败：HTTP {(int)response.StatusCode}。");

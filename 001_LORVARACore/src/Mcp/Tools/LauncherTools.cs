@@ -78,6 +78,9 @@ internal static class LauncherTools
                 // The level and keyword filters only see the last 4000 lines of the file, so
                 // totalLines and matchedLines count within that window, not the whole file.
                 var all = ReadTailLines(file, 4000);
+                if (all == null)
+                    return Task.FromResult<object>(McpResults.Error(
+                        $"无法读取日志文件 {file}。", "文件可能被占用或没有读取权限。"));
                 var level = args.Str("level", "").ToUpperInvariant();
                 var filter = args.Str("filter", "");
                 // Keeps the count in 1..2000 whatever arrives: 0 becomes 1, 5000 becomes 2000.
@@ -315,7 +318,7 @@ internal static class LauncherTools
     }
 
     /// <summary>只保留最后若干行，不把几 MB 的日志整个留在内存里。</summary>
-    private static List<string> ReadTailLines(string path, int maxLines)
+    private static List<string>? ReadTailLines(string path, int maxLines)
     {
         try
         {
@@ -337,9 +340,8 @@ internal static class LauncherTools
         }
         catch
         {
-            // An unreadable file yields no lines, and the tool still reports success with
-            // totalLines 0.
-            return [];
+            // An unreadable file yields null, which the tool reports as an error.
+            return null;
         }
     }
 
@@ -394,7 +396,7 @@ internal static class LauncherTools
             if (double.TryParse(text, System.Globalization.NumberStyles.Float,
                 System.Globalization.CultureInfo.InvariantCulture, out var d))
             {
-                value = targetType == typeof(float) ? (float)d : d;
+                value = targetType == typeof(float) ? (object)(float)d : d;
                 return true;
             }
             error = "这个配置项是数字，请传小数。";
