@@ -293,7 +293,7 @@ Public Module ModServerList
                 Dim AfterBracket As String = Host.Substring(RightIndex + 1)
                 Host = Host.Substring(1, RightIndex - 1)
                 If AfterBracket.StartsWith(":") AndAlso AfterBracket.Length > 1 AndAlso IsNumeric(AfterBracket.Substring(1)) Then
-                    Port = Val(AfterBracket.Substring(1))
+                    Port = Math.Max(Math.Min(Val(AfterBracket.Substring(1)), Integer.MaxValue), Integer.MinValue)
                     HasPort = True
                 End If
             End If
@@ -307,7 +307,8 @@ Public Module ModServerList
             ' leaves the whole text as the host.
             If Parts(0).Length > 0 AndAlso IsNumeric(Parts(1)) Then
                 Host = Parts(0)
-                Port = Val(Parts(1))
+                '数字太长时夹在 Integer 范围内，由 McServerValidateAddress 报端口范围
+                Port = Math.Max(Math.Min(Val(Parts(1)), Integer.MaxValue), Integer.MinValue)
                 HasPort = True
             End If
         End If
@@ -374,7 +375,11 @@ Public Module ModServerList
             ' block on a full output pipe. The 3000 ms limit therefore only counts after nslookup
             ' closes its output.
             Dim Output As String = Proc.StandardOutput.ReadToEnd()
-            Proc.WaitForExit(3000)
+            '超时还没退出就结束它，然后释放
+            If Not Proc.WaitForExit(3000) Then
+                Try : Proc.Kill() : Catch : End Try
+            End If
+            Proc.Dispose()
             ' nslookup prints its labels in the system language, so both English and Chinese
             ' labels are matched. Only the first name and port found are used, and the trailing
             ' dot of the name is trimmed.
@@ -738,7 +743,7 @@ Public Module ModServerList
         If Result.Count > 0 Then
             Dim Last As McMotdSpan = Result(Result.Count - 1)
             '尝试跟上一段合起来
-            If Last.Color = Span.Color AndAlso Last.Bold = Span.Bold AndAlso Last.Italic = Span.Italic AndAlso Last.Underline = Span.Underline AndAlso Last.Strike = Span.Strike Then
+            If Nullable.Equals(Last.Color, Span.Color) AndAlso Last.Bold = Span.Bold AndAlso Last.Italic = Span.Italic AndAlso Last.Underline = Span.Underline AndAlso Last.Strike = Span.Strike Then
                 Last.Text += Span.Text
                 Exit Sub
             End If

@@ -233,7 +233,8 @@ Module ModServerManager
 
     Public ReadOnly Property RunningInstance As ServerInstance
         Get
-            Return InstanceProcessInstance
+            '启动失败或进程已退出时不算在运行
+            Return If(IsServerRunning(), InstanceProcessInstance, Nothing)
         End Get
     End Property
 
@@ -262,6 +263,8 @@ Module ModServerManager
                 .StandardOutputEncoding = System.Text.Encoding.UTF8,
                 .StandardErrorEncoding = System.Text.Encoding.UTF8
             }
+            '释放上一次已退出的进程
+            InstanceProcess?.Dispose()
             InstanceProcess = New Process() With {.StartInfo = Si, .EnableRaisingEvents = True}
             InstanceProcessInstance = Inst
             AddHandler InstanceProcess.OutputDataReceived, AddressOf OnLogData

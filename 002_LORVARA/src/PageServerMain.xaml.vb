@@ -16,7 +16,8 @@ Public Class PageServerMain
     ''' </summary>
     Private Entries As New List(Of McServerEntry)   '内存里的列表
     ''' <summary>
-    ''' Holds one row per key. If a later entry has the same key, it replaces the earlier one here.
+    ''' Holds one row per key. A later entry with the same key gets its key suffixed with "#", so
+    ''' every row stays here.
     ''' </summary>
     Private Rows As New Dictionary(Of String, ServerRow)  '按地址索引的行控件
     ''' <summary>
@@ -176,6 +177,8 @@ Public Class PageServerMain
             ' Falls back to the raw address when no key can be derived, so every row still has a
             ' lookup key.
             If ThisKey = "" Then ThisKey = Entry.RawAddress
+            '同一个 key 已有行时（比如同一服务器来自两处）加后缀，让每行都有自己的 key
+            Do While Rows.ContainsKey(ThisKey) : ThisKey &= "#" : Loop
             Dim Key = ThisKey
             Dim RowRoot As New StackPanel With {.Margin = New Thickness(0, 0, 0, 14)}
             '概要行
@@ -417,10 +420,12 @@ Public Class PageServerMain
                 Row.LabMotd.Opacity = 0.75
             End If
             ' The icon is replaced only when decoding succeeds. A bad favicon keeps the current
-            ' icon.
+            ' icon; no favicon shows the online placeholder.
             If Not String.IsNullOrEmpty(E.Favicon) Then
                 Dim Icon = McDecodeFavicon(E.Favicon)
                 If Icon IsNot Nothing Then Row.IconImage.Source = Icon
+            Else
+                Row.IconImage.Source = McPlaceholderIcon(True)
             End If
         Else
             Row.LabStatus.Text = "离线"

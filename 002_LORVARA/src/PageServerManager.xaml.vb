@@ -301,6 +301,9 @@ Partial Public Class PageServerManager
                 Dim Versions = ModServerManager.GetVersionList(Type)
                 RunInUi(
                     Sub()
+                        '类型已经换了就丢掉这次结果；同类型的先后两次只留后到的一份
+                        If Type <> GetSelectedType() Then Return
+                        ComboVersion.Items.Clear()
                         For Each Ver In Versions
                             ComboVersion.Items.Add(New MyComboBoxItem With {
                                 .Content = Ver,
