@@ -111,15 +111,28 @@ Module ModLAN
     End Sub
 
     Private Sub BroadcastLoop()
-        While IsRunning
+        ' Stop 后很快又 Start 时，旧线程醒来即退出
+        While IsRunning AndAlso BroadcastThread Is Thread.CurrentThread
             Try
                 If Udp IsNot Nothing Then
                     SendTo(IPAddress.Broadcast.ToString(), BuildDiscMessage())
                 End If
             Catch
             End Try
-            ' This 3-second interval must stay well under the 15-second expiry used by the
-            ' listener.
+            '清除过期设备：对方都离开、不再有发现包时也要定时清除
+            Dim ToRemove As New List(Of String)
+            SyncLock Lock
+                For Each Item In Devices.Keys
+                    If (Date.Now - Devices(Item).LastSeen).TotalSeconds > 15 Then ToRemove.Add(Item)
+                Next
+                For Each Item In ToRemove
+                    Devices.Remove(Item)
+                Next
+            End SyncLock
+            If ToRemove.Count > 0 Then ModBase.RunInUi(Sub()
+                                                           RaiseEvent DevicesChanged()
+                                                       End Sub, False)
+            ' This 3-second interval must stay well under the 15-second expiry used above.
             Thread.Sleep(3000)
         End While
     End Sub
@@ -147,13 +160,15 @@ Module ModLAN
     End Function
 
     Private Sub ListenLoop()
+        Dim OwnUdp As UdpClient = Nothing
         Try
             ' The listener creates the socket that every send also uses, so nothing is sent until
             ' this thread has bound the port, and packets leave from LANPort, where peers reply.
-            Udp = New UdpClient(LANPort)
+            OwnUdp = New UdpClient(LANPort)
+            Udp = OwnUdp
             Udp.EnableBroadcast = True
             Dim Remote As New IPEndPoint(IPAddress.Any, 0)
-            While IsRunning
+            While IsRunning AndAlso ListenThread Is Thread.CurrentThread
                 Dim Data As Byte() = Nothing
                 Try
                     Data = Udp.Receive(Remote)
@@ -188,14 +203,6 @@ Module ModLAN
                                 ' The invite code is kept only while the peer reports state 2
                                 ' (started); other states clear it.
                                 Dev.InviteCode = If(Dev.State = 2, CType(Json("c"), String), "")
-                                '清除过期设备
-                                Dim ToRemove As New List(Of String)
-                                For Each Item In Devices.Keys
-                                    If (Date.Now - Devices(Item).LastSeen).TotalSeconds > 15 Then ToRemove.Add(Item)
-                                Next
-                                For Each Item In ToRemove
-                                    Devices.Remove(Item)
-                                Next
                             End SyncLock
                             ModBase.RunInUi(Sub()
                                                 RaiseEvent DevicesChanged()
@@ -218,9 +225,12 @@ Module ModLAN
             ' After Stop, IsRunning is False, so errors caused by the closing socket are not
             ' logged.
             If IsRunning Then Logger.Warn(ex, "局域网监听异常", LogBehavior.ToastIfDebug)
+            ' 端口被占用等无法监听时结束服务，以便之后再次 Start
+            If ListenThread Is Thread.CurrentThread Then IsRunning = False
         Finally
             Try
-                Udp?.Close()
+                ' 只关闭本线程打开的端口：重新 Start 后 Udp 已是新线程的端口
+                OwnUdp?.Close()
             Catch
             End Try
         End Try

@@ -281,6 +281,8 @@ Module ModRemotePlay
 
     Private Function StartProcessAndGetOutput(FileName As String, Arguments As String, TimeoutMs As Integer, PrintLog As Boolean) As String
         Try
+            ' netsh、sc 等控制台程序按 OEM 代码页输出（中文系统为 936）
+            Dim oemEncoding = If(CodePagesEncodingProvider.Instance.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage), Encoding.UTF8)
             Dim psi As New ProcessStartInfo With {
                 .FileName = FileName,
                 .Arguments = Arguments,
@@ -288,20 +290,21 @@ Module ModRemotePlay
                 .CreateNoWindow = True,
                 .RedirectStandardOutput = True,
                 .RedirectStandardError = True,
-                .StandardOutputEncoding = Encoding.UTF8,
-                .StandardErrorEncoding = Encoding.UTF8
+                .StandardOutputEncoding = oemEncoding,
+                .StandardErrorEncoding = oemEncoding
             }
-            Dim proc As New Process With {.StartInfo = psi}
-            If Not proc.Start() Then Return ""
-            Dim outputTask = proc.StandardOutput.ReadToEndAsync()
-            Dim errorTask = proc.StandardError.ReadToEndAsync()
-            If Not proc.WaitForExit(TimeoutMs) Then
-                Try : proc.Kill() : Catch : End Try
-                Return ""
-            End If
-            Dim output = outputTask.Result & errorTask.Result
-            If PrintLog AndAlso output <> "" Then Logger.Trace(output)
-            Return output
+            Using proc As New Process With {.StartInfo = psi}
+                If Not proc.Start() Then Return ""
+                Dim outputTask = proc.StandardOutput.ReadToEndAsync()
+                Dim errorTask = proc.StandardError.ReadToEndAsync()
+                If Not proc.WaitForExit(TimeoutMs) Then
+                    Try : proc.Kill() : Catch : End Try
+                    Return ""
+                End If
+                Dim output = outputTask.Result & errorTask.Result
+                If PrintLog AndAlso output <> "" Then Logger.Trace(output)
+                Return output
+            End Using
         Catch
             Return ""
         End Try

@@ -128,9 +128,10 @@ Public Class PageChat
         Dim Text = TxtChat.Text.Trim()
         If Text = "" Then Return
         If Not ModChat.IsConnected Then AddSystemMessage("尚未连接服务器，请先点击「连接」。") : Return
-        Await ModChat.SendTextAsync(Text)
-        ' The input is cleared only after the send finishes.
+        ' Cleared before the send, so a second Enter while awaiting sends nothing again and text
+        ' typed meanwhile is kept.
         TxtChat.Clear()
+        Await ModChat.SendTextAsync(Text)
         TxtChat.Focus()
     End Sub
     Private Sub TxtChat_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtChat.KeyDown

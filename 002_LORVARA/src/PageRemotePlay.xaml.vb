@@ -127,6 +127,8 @@ Public Class PageRemotePlay
             Hint("cpolar 隧道已停止。", HintType.Green, True)
             RefreshCpolar()
         Else
+            ' 隧道启动完成前禁用按钮，避免为同一端口并行启动第二个隧道
+            BtnCpolar.IsEnabled = False
             RunInNewThread(
                 Sub()
                     ' Runs off the UI thread because starting the tunnel blocks. It forwards the
@@ -136,6 +138,9 @@ Public Class PageRemotePlay
                     ' here.
                     RunInUi(
                         Sub()
+                            ' 先刷新按钮与默认文字，下面再写入公网地址或错误信息
+                            RefreshCpolar()
+                            BtnCpolar.IsEnabled = True
                             If Result.Item1 Then
                                 LabCpolar.Text = $"隧道已开启！公网地址：{Result.Item2}" & vbCrLf & "手机在 Moonlight 中添加该地址即可（异地也能连）。"
                                 CpolarTunnelOn = True
@@ -147,7 +152,6 @@ Public Class PageRemotePlay
                                 LabCpolar.Text = Result.Item3
                                 Hint(Result.Item3, HintType.Red, True)
                             End If
-                            RefreshCpolar()
                         End Sub, False)
                 End Sub, Nothing, ThreadPriority.Normal)
         End If
