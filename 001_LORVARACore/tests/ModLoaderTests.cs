@@ -29,6 +29,12 @@ public class ModLoaderTests
         Assert.Equal(("a.jar", "b"), (Path.GetFileName(issue.FilePath), issue.MissingId));
         Assert.Equal(b, report.DisabledProviders["b"]);
         Assert.False(report.IsHealthy);
+
+        // A disabled mod that only needs "b" does not take it from the disabled mod that provides it.
+        var needer = new ModArchiveMetadata("fabric.mod.json", "", "c", null, ["b"]);
+        var provider = new ModArchiveMetadata("fabric.mod.json", "", "b", null, []);
+        var built = ModDependencyGraph.Build([], [("c.jar.disabled", needer), ("b.jar.disabled", provider)], LoaderProfile.Empty);
+        Assert.Equal("b.jar.disabled", built.DisabledProviders["b"]);
     }
 
     // Job: ModArchiveReader reads each metadata format (mods.toml tables, mcmod.info modList, litemod).
@@ -40,6 +46,9 @@ public class ModLoaderTests
         var forge = ModArchiveReader.Read(Jar(temp.Path, "late.jar", "META-INF/mods.toml", toml))!;
         Assert.Equal(("late", "Late", "forge"), (forge.ModId, forge.DisplayName, forge.Platform));
         Assert.Equal(["forge"], forge.DependencyIds);
+        // neoforge.mods.toml marks dependencies with type: only "required" ones are recorded.
+        var neoToml = "[[mods]]\nmodId=\"neo\"\n[[dependencies.neo]]\nmodId=\"neoforge\"\ntype=\"required\"\n[[dependencies.neo]]\nmodId=\"jei\"\ntype=\"optional\"\n[[dependencies.neo]]\nmodId=\"optifine\"\ntype=\"incompatible\"";
+        Assert.Equal(["neoforge"], ModArchiveReader.Read(Jar(temp.Path, "neo.jar", "META-INF/neoforge.mods.toml", neoToml))!.DependencyIds);
 
         var legacy = ModArchiveReader.Read(Jar(temp.Path, "old.jar", "mcmod.info", "{\"modListVersion\":2,\"modList\":[{\"modid\":\"old\",\"name\":\"Old\"}]}"))!;
         Assert.Equal(("mcmod.info", "old"), (legacy.MetadataName, legacy.ModId));

@@ -36,6 +36,15 @@ public class PackUpdateTests
         Assert.Equal(1, plan.Preserved);
 
         var work = Directory.CreateDirectory(Path.Combine(temp.Path, "work")).FullName;
+        // When the old file cannot be moved to the backup (a folder already holds its place), the
+        // update rolls back and the user's file stays.
+        Assert.Throws<PackUpdateApplyException>(() => PackUpdateApplier.Apply(package, plan, game, work, progress: p =>
+        {
+            if (p == 0) Directory.CreateDirectory(Path.Combine(Directory.GetDirectories(work).Single(), "backup", "config", "changed.txt"));
+        }));
+        Assert.Equal("old", File.ReadAllText(Path.Combine(game, "config", "changed.txt")));
+        Assert.False(File.Exists(Path.Combine(game, "config", "new.txt")));
+
         var result = PackUpdateApplier.Apply(package, plan, game, work);
 
         Assert.False(result.RolledBack);

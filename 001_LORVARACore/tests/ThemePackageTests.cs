@@ -59,6 +59,18 @@ public class ThemePackageTests
             "<Storyboard x:Key=\"s\"><DoubleAnimation Storyboard.TargetProperty=\"(FrameworkElement.Width)\" To=\"10\" Duration=\"0:0:1\" /></Storyboard>"), "Theme.xaml")).Message);
         // The launcher's controls under the app's assembly (LORVARA) are allowed.
         Assert.Empty(ThemeXamlPolicy.Validate(Xaml("<l:MyTextBox xmlns:l=\"clr-namespace:LORVARA;assembly=LORVARA\" x:Key=\"t\" />"), "Theme.xaml"));
+        // Host interaction state is refused when the Setter gives its value as a Setter.Value element too.
+        Assert.Contains("interaction state", Assert.Throws<ThemePackageException>(() => ThemeXamlPolicy.Validate(Xaml(
+            "<Style x:Key=\"s\" TargetType=\"Border\"><Setter Property=\"IsEnabled\"><Setter.Value><s:Boolean xmlns:s=\"clr-namespace:System;assembly=mscorlib\">False</s:Boolean></Setter.Value></Setter></Style>"), "Theme.xaml")).Message);
+        // A dotted blur radius reads the same under a comma-decimal culture: 10.5 passes, 70.5 is refused.
+        var culture = System.Globalization.CultureInfo.CurrentCulture;
+        System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+        try
+        {
+            Assert.Empty(ThemeXamlPolicy.Validate(Xaml("<BlurEffect x:Key=\"b\" Radius=\"10.5\" />"), "Theme.xaml"));
+            Assert.Throws<ThemePackageException>(() => ThemeXamlPolicy.Validate(Xaml("<BlurEffect x:Key=\"b\" Radius=\"70.5\" />"), "Theme.xaml"));
+        }
+        finally { System.Globalization.CultureInfo.CurrentCulture = culture; }
 
         static byte[] Merge(string other) => Xaml($"<ResourceDictionary.MergedDictionaries><ResourceDictionary Source=\"{other}\" /></ResourceDictionary.MergedDictionaries>");
         var cycle = new Dictionary<string, byte[]> { ["a.xaml"] = Merge("b.xaml"), ["b.xaml"] = Merge("a.xaml") };

@@ -69,7 +69,7 @@ internal static class SingleInstanceLock
             using var process = Process.GetProcessById(pid);
             return !process.HasExited;
         }
-        catch (Exception ex) when (ex is ArgumentException or InvalidOperationException)
+        catch (Exception ex) when (ex is ArgumentException or InvalidOperationException or System.ComponentModel.Win32Exception)
         {
             return false;
         }

@@ -45,8 +45,11 @@ public static class UpdateChannelLevels
         if (string.IsNullOrWhiteSpace(versionName)) return Stable;
         var s = versionName.Trim();
         if (s.StartsWith('v') || s.StartsWith('V')) s = s.Substring(1);
+        // Build metadata is cut first, so a dash inside it ("5.6.14+build-5") starts no suffix.
+        var metadata = s.IndexOf('+');
+        if (metadata >= 0) s = s.Substring(0, metadata);
         // Only the first dash splits the name. For example, "v5.6.14-119-hotfix+build.5" gives
-        // suffix "119-hotfix+build.5", then "119-hotfix", which is Stable.
+        // suffix "119-hotfix", which is Stable.
         var dash = s.IndexOf('-');
         if (dash < 0) return Stable; // 无后缀 -> 正式版
         var suffix = s.Substring(dash + 1);

@@ -232,6 +232,12 @@ public static class ModArchiveReader
                     // mandatory.
                     pendingMandatory = !value.Equals("false", StringComparison.OrdinalIgnoreCase) && value != "0";
                 }
+                else if (key.Equals("type", StringComparison.OrdinalIgnoreCase))
+                {
+                    // neoforge.mods.toml states it as type: only "required" is mandatory, while
+                    // "optional", "incompatible" and "discouraged" are not.
+                    pendingMandatory = value.Equals("required", StringComparison.OrdinalIgnoreCase);
+                }
             }
             else
             {

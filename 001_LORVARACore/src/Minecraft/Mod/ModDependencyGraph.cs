@@ -46,11 +46,15 @@ public static class ModDependencyGraph
 
         var disabledProviders = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         // Both a disabled mod's own id and each of its dependency ids map to its path. With
-        // TryAdd, the first file enumerated keeps a contested id.
+        // TryAdd, the first file enumerated keeps a contested id. Own ids are added first, so a
+        // mod that only needs an id never takes it from the disabled mod that provides it.
         foreach (var (filePath, meta) in disabledMods)
         {
             if (!string.IsNullOrEmpty(meta.ModId))
                 disabledProviders.TryAdd(meta.ModId!, filePath);
+        }
+        foreach (var (filePath, meta) in disabledMods)
+        {
             foreach (var dep in meta.DependencyIds)
                 disabledProviders.TryAdd(dep, filePath);
         }

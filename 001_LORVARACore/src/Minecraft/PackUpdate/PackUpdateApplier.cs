@@ -102,6 +102,8 @@ public static class PackUpdateApplier
                     break;
             }
         }
+        // A remove listed before a write of the same path is kept too, or it would move the new file away.
+        deferredPreserved += removes.RemoveAll(entry => seenWrites.Contains(PackUpdatePaths.NormalizeRelative(entry.RelativePath)));
 
         // This is the plan's own Preserved count; deferredPreserved adds the entries skipped here.
         var preserved = plan.Preserved;
@@ -154,13 +156,15 @@ public static class PackUpdateApplier
                 var target = PackUpdatePaths.Resolve(gameDirectory, relative);
                 var backup = PackUpdatePaths.Resolve(backupRoot, relative);
                 var hadExisting = File.Exists(target);
-                writtenFiles.Add(new WrittenFile(target, backup, hadExisting));
                 if (hadExisting)
                 {
                     Directory.CreateDirectory(Path.GetDirectoryName(backup)!);
                     // The old file is kept in the backup so that Rollback can move it back.
                     File.Move(target, backup);
                 }
+                // Recorded only once the old file is in the backup: a failed move leaves the
+                // original in place, and Rollback must not delete it.
+                writtenFiles.Add(new WrittenFile(target, backup, hadExisting));
 
                 Directory.CreateDirectory(Path.GetDirectoryName(target)!);
                 File.Move(contentPath, target);

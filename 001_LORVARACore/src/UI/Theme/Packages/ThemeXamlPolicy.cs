@@ -130,12 +130,14 @@ public static class ThemeXamlPolicy
                         // attribute and smuggle a remote URL past this check.
                         if (!value.StartsWith('{')) Fail(attr, file, "URI/object setters must use a validated local resource.");
                     }
-                    // A whole-control Setter cannot token-check the control it
-                    // replaces.  Keep enabled/input state in this policy and
-                    // redirect visual changes to named parts.
-                    if (targetProperty is "IsEnabled" or "IsReadOnly" or "IsHitTestVisible" or "Focusable" or "IsTabStop")
-                        Fail(attr, file, "Theme styles cannot change host interaction state.");
                 }
+                // A whole-control Setter cannot token-check the control it
+                // replaces.  Keep enabled/input state in this policy and
+                // redirect visual changes to named parts.  Checked on Property,
+                // so a Setter.Value element cannot carry the value past it.
+                if (element.Name.LocalName == "Setter" && property == "Property"
+                    && value is "IsEnabled" or "IsReadOnly" or "IsHitTestVisible" or "Focusable" or "IsTabStop")
+                    Fail(attr, file, "Theme styles cannot change host interaction state.");
                 // A Setter without TargetName applies to the styled control itself.
                 if (element.Name.LocalName == "Setter" && property == "Property"
                     && element.Attribute("TargetName") is null
@@ -175,7 +177,7 @@ public static class ThemeXamlPolicy
                 if (property == "Property") ValidateMember(value, element, file);
                 if (property is "TargetProperty" or "Storyboard.TargetProperty") ValidateAnimationTarget(value, element, attr, file);
                 // NaN and infinity fail through IsFinite.
-                if ((property == "BlurRadius" || property == "Radius") && double.TryParse(value, out var blurRadius)
+                if ((property == "BlurRadius" || property == "Radius") && double.TryParse(value, CultureInfo.InvariantCulture, out var blurRadius)
                     && (!double.IsFinite(blurRadius) || blurRadius < 0 || blurRadius > 64))
                     Fail(attr, file, "Blur radius must be between 0 and 64.");
             }
