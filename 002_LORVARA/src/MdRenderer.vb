@@ -54,6 +54,8 @@ Public Class MdRenderer
         Dim listItems As New List(Of String)
         Dim tableRows As New List(Of String())
         Dim formulaLines As New List(Of String)
+        Dim inCode As Boolean = False
+        Dim inFormula As Boolean = False
 
         ' Each closer adds its pending block to doc only when it has content, so calling it when
         ' nothing is open adds nothing.
@@ -85,6 +87,7 @@ Public Class MdRenderer
                                    doc.Blocks.Add(BuildFormula(String.Join(vbLf, formulaLines)))
                                    formulaLines.Clear()
                                End If
+                               inFormula = False
                            End Sub
 
         Dim CloseCode = Sub()
@@ -93,6 +96,7 @@ Public Class MdRenderer
                                 codeLines.Clear()
                                 codeLang = ""
                             End If
+                            inCode = False
                         End Sub
 
         ' 遍历每一行
@@ -100,9 +104,9 @@ Public Class MdRenderer
             Dim trimmed = line.Trim()
 
             ' 公式块内：累积 $$ 到 $$ 之间的行（先检查，避免吃掉结尾的 $$）
-            If formulaLines.Count > 0 Then
+            If inFormula Then
                 If trimmed.EndsWith("$$") Then
-                    formulaLines.Add(trimmed.Substring(0, trimmed.Length - 2))
+                    If trimmed <> "$$" Then formulaLines.Add(trimmed.Substring(0, trimmed.Length - 2))
                     CloseFormula()
                 Else
                     formulaLines.Add(line)
@@ -111,31 +115,32 @@ Public Class MdRenderer
             End If
 
             ' 单行公式：$$...$$
-            If trimmed.StartsWith("$$") AndAlso trimmed.EndsWith("$$") AndAlso trimmed.Length > 4 Then
+            If Not inCode AndAlso trimmed.StartsWith("$$") AndAlso trimmed.EndsWith("$$") AndAlso trimmed.Length > 4 Then
                 CloseParagraph() : CloseList() : CloseTable()
                 doc.Blocks.Add(BuildFormula(trimmed.Substring(2, trimmed.Length - 4)))
                 Continue For
             End If
-            If trimmed = "$$" Then
+            If Not inCode AndAlso trimmed = "$$" Then
                 CloseParagraph() : CloseList() : CloseTable()
-                formulaLines.Clear()
+                inFormula = True
                 Continue For
             End If
 
             ' 代码块开始或结束
             If trimmed.StartsWith("```") Then
                 CloseParagraph() : CloseList() : CloseTable() : CloseFormula()
-                If codeLines.Count > 0 Then
+                If inCode Then
                     CloseCode()
                 Else
                     ' The tag is lowercased so that ```CS matches the "cs" key.
                     codeLang = trimmed.Substring(3).Trim().ToLower()
+                    inCode = True
                 End If
                 Continue For
             End If
             ' Lines inside a fence are kept untrimmed so indentation survives, and no other markup
             ' is parsed in them.
-            If codeLang <> "" Then
+            If inCode Then
                 ' 代码块内所有行均属于代码
                 codeLines.Add(line)
                 Continue For

@@ -140,15 +140,19 @@ Module ModAIChat
         Request.Content = New StringContent(Body.ToString(), Encoding.UTF8, "application/json")
 
         '连接超时保护：手动用 Task.WhenAny 实现对 SendAsync 的超时监控
-        Dim SendOp = HttpClient.SendAsync(Request, HttpCompletionOption.ResponseHeadersRead, Token)
+        Dim ConnectCts = CancellationTokenSource.CreateLinkedTokenSource(Token)
+        Dim SendOp = HttpClient.SendAsync(Request, HttpCompletionOption.ResponseHeadersRead, ConnectCts.Token)
         Dim DelayTask = Task.Delay(ConnectTimeout, Token)
         Dim CompletedTask = Await Task.WhenAny(SendOp, DelayTask)
         If CompletedTask Is DelayTask Then
-            ' SendAsync keeps running after the timer wins; reading its Exception marks a later
-            ' failure as observed, so it is not raised as an unobserved task exception.
+            ' The abandoned SendAsync is cancelled; reading its Exception marks a later failure as
+            ' observed, so it is not raised as an unobserved task exception.
+            ConnectCts.Cancel()
             SendOp.ContinueWith(Sub(T)
                                     Dim Ex = T.Exception
                                 End Sub, TaskContinuationOptions.OnlyOnFaulted)
+            '取消令牌也会让计时任务先结束：此时是用户取消，不是超时
+            Token.ThrowIfCancellationRequested()
             Throw New TimeoutException("连接 AI 服务超时，请检查网络或服务地址是否正确。")
         End If
         Dim Response = Await SendOp
@@ -184,6 +188,7 @@ Module ModAIChat
                         ReadTask.ContinueWith(Sub(T)
                                                   Dim Ex = T.Exception
                                               End Sub, TaskContinuationOptions.OnlyOnFaulted)
+                        Token.ThrowIfCancellationRequested()
                         Throw New TimeoutException("AI 响应超时（长时间未收到新数据）。")
                     End If
                     Line = Await ReadTask

@@ -62,9 +62,8 @@ Friend Module ModWebView
 
     ''' <summary>在 WebView 中加载"未安装 WebView2 运行时"的友好引导页</summary>
     Public Sub ShowRuntimeMissing(ByVal WebView As WebView2, Optional ByVal Detail As String = "")
-        ' Detail must not be Nothing. Backslashes are doubled, single quotes escaped and CRLF
-        ' flattened to a space.
-        Dim safeDetail = Detail.Replace("\", "\\").Replace("'", "\'").Replace(vbCrLf, " ")
+        ' Detail must not be Nothing. It is HTML-encoded and CRLF is flattened to a space.
+        Dim safeDetail = Net.WebUtility.HtmlEncode(Detail).Replace(vbCrLf, " ")
         ' Braces are doubled because this is an interpolated string; only {safeDetail} is
         ' substituted.
         Dim html = $"<!DOCTYPE html><html lang='zh-CN'><head><meta charset='utf-8'>

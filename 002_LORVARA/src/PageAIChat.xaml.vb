@@ -157,6 +157,10 @@ Public Class PageAIChat
         ' Sends only the last 20 messages. For example, with 25 stored messages, Start is 5 and
         ' indices 5..24 are sent.
         Dim Start As Integer = Math.Max(0, Messages.Count - ContextMessageLimit)
+        '窗口不能以工具结果开头：发起它的 assistant 消息已在窗口之外
+        While Start < Messages.Count AndAlso Messages(Start).Role = "tool"
+            Start += 1
+        End While
         Dim Result As New List(Of AIChatMessage)
         For i = Start To Messages.Count - 1
             Result.Add(Messages(i))
@@ -398,6 +402,8 @@ Public Class PageAIChat
         Finally
             IsStreaming = False
             StreamTimer.Stop()
+            '停止或失败时丢弃未显示的片段，免得并入下一条回复
+            PendingDeltas.Clear()
 
             ' Only a run that ends without pending tool calls is saved. Cancelled or failed
             ' replies stay on screen but never enter the context, while the user message stays in

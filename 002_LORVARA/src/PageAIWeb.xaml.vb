@@ -69,7 +69,7 @@ Public Class PageAIWeb
 
     Private Function CreateCard(Model As AIModelEntry) As Border
         Dim AccentBrush As New SolidColorBrush(ColorConverter.ConvertFromString(Model.Color))
-        Dim HoverBrush As New SolidColorBrush(ColorConverter.ConvertFromString(Model.Color & "33"))
+        Dim HoverBrush As New SolidColorBrush(ColorConverter.ConvertFromString("#33" & Model.Color.Substring(1)))
         Dim Card As New Border() With {
             .Width = 196,
             .Height = 118,
@@ -170,6 +170,7 @@ Public Class PageAIWeb
             Exit Sub
         End If
         WebViewInited = True
+        WebViewInitFailed = False
         ' CoreWebView2 can only take handlers once the core has been created.
         AddHandler WebView.CoreWebView2.NavigationStarting, AddressOf OnNavigationStarting
         AddHandler WebView.CoreWebView2.NavigationCompleted, AddressOf OnNavigationCompleted

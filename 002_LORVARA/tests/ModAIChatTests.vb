@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text
+Imports System.Threading
 Imports MeloongCore
 
 Namespace LORVARA.Tests
@@ -34,6 +35,36 @@ Public Class ModAIChatTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' 服务端收到请求后只发出 Body（为 Nothing 时不作答）且不结束回复，300 毫秒后调用方取消；返回抛出的异常。
+    ''' </summary>
+    Private Shared Async Function CancelAgainst(Body As String, Deltas As List(Of String)) As Task(Of Exception)
+        Dim Port = ModCloudAccountTests.FreePort()
+        Using Listener As New HttpListener, Cts As New CancellationTokenSource
+            Listener.Prefixes.Add($"http://127.0.0.1:{Port}/")
+            Listener.Start()
+            Dim Server = Task.Run(Async Function()
+                                      Dim Context = Await Listener.GetContextAsync()
+                                      If Body IsNot Nothing Then
+                                          Context.Response.ContentType = "text/event-stream"
+                                          Await Context.Response.OutputStream.WriteAsync(Encoding.UTF8.GetBytes(Body))
+                                          Await Context.Response.OutputStream.FlushAsync()
+                                      End If
+                                      Cts.CancelAfter(300)
+                                  End Function)
+            Settings.Set("AIServiceUrl", $"http://127.0.0.1:{Port}/v1")
+            Settings.Set("AIApiKey", "sk-test")
+            Try
+                Await ChatStreamAsync(New List(Of AIChatMessage) From {New AIChatMessage("user", "你好")}, AddressOf Deltas.Add, Cts.Token)
+            Catch ex As Exception
+                Return ex
+            Finally
+                Listener.Stop()
+            End Try
+            Return Nothing
+        End Using
+    End Function
+
     ' Job: AI 对话的流式回复：按顺序收到各段文字，分段到达的工具调用被拼合
     <Fact>
     Public Async Function ChatStream_DeltasInOrder_ToolCallAssembled() As Task
@@ -59,6 +90,21 @@ Public Class ModAIChatTests
             Function() ChatAgainst(401, "{""error"":""invalid api key""}", New List(Of String), New List(Of AIChatToolCall)))
         Assert.Contains("HTTP 401", Ex.Message)
         Assert.Contains("invalid api key", Ex.Message)
+    End Function
+
+    ' Job: AI 对话的取消：连接中或等待下一行时取消，报出的是取消而不是超时
+    <Fact>
+    Public Async Function ChatStream_CancelWhileConnecting_IsCancellation() As Task
+        Dim Ex = Await CancelAgainst(Nothing, New List(Of String))
+        Assert.IsAssignableFrom(Of OperationCanceledException)(Ex)
+    End Function
+
+    <Fact>
+    Public Async Function ChatStream_CancelWhileReading_IsCancellation() As Task
+        Dim Deltas As New List(Of String)
+        Dim Ex = Await CancelAgainst("data: {""choices"":[{""delta"":{""content"":""你""}}]}" & vbLf & vbLf, Deltas)
+        Assert.Equal({"你"}, Deltas)
+        Assert.IsAssignableFrom(Of OperationCanceledException)(Ex)
     End Function
 
 End Class
