@@ -94,13 +94,9 @@ Public Class ModAIChatTests
 
     ' Job: AI 对话的取消：连接中或等待下一行时取消，报出的是取消而不是超时
     <Fact>
-    Public Async Function ChatStream_CancelWhileConnecting_IsCancellation() As Task
-        Dim Ex = Await CancelAgainst(Nothing, New List(Of String))
-        Assert.IsAssignableFrom(Of OperationCanceledException)(Ex)
-    End Function
+    Public Async Function ChatStream_CancelWhileConnectingOrReading_IsCancellation() As Task
+        Assert.IsAssignableFrom(Of OperationCanceledException)(Await CancelAgainst(Nothing, New List(Of String)))
 
-    <Fact>
-    Public Async Function ChatStream_CancelWhileReading_IsCancellation() As Task
         Dim Deltas As New List(Of String)
         Dim Ex = Await CancelAgainst("data: {""choices"":[{""delta"":{""content"":""你""}}]}" & vbLf & vbLf, Deltas)
         Assert.Equal({"你"}, Deltas)
