@@ -9,59 +9,34 @@ Public Class ModAIChatTests
 
     ''' <summary>
     ''' 在回环地址上回答一次对话请求，返回收到的请求路径与 Authorization 头。
+    ''' 给出 Cancel 时不结束回复（Body 为 Nothing 时不作答），300 毫秒后由调用方取消。
     ''' </summary>
-    Private Shared Async Function ChatAgainst(Status As Integer, Body As String, Deltas As List(Of String), Calls As List(Of AIChatToolCall)) As Task(Of String)
+    Private Shared Async Function ChatAgainst(Status As Integer, Body As String, Deltas As List(Of String), Calls As List(Of AIChatToolCall),
+                                              Optional Cancel As CancellationTokenSource = Nothing) As Task(Of String)
         Dim Port = ModCloudAccountTests.FreePort()
         Using Listener As New HttpListener
             Listener.Prefixes.Add($"http://127.0.0.1:{Port}/")
             Listener.Start()
             Dim Server = Task.Run(Async Function()
                                       Dim Context = Await Listener.GetContextAsync()
-                                      Context.Response.StatusCode = Status
-                                      Context.Response.ContentType = "text/event-stream"
-                                      Await Context.Response.OutputStream.WriteAsync(Encoding.UTF8.GetBytes(Body))
-                                      Context.Response.Close()
+                                      If Body IsNot Nothing Then
+                                          Context.Response.StatusCode = Status
+                                          Context.Response.ContentType = "text/event-stream"
+                                          Await Context.Response.OutputStream.WriteAsync(Encoding.UTF8.GetBytes(Body))
+                                          Await Context.Response.OutputStream.FlushAsync()
+                                      End If
+                                      If Cancel Is Nothing Then Context.Response.Close() Else Cancel.CancelAfter(300)
                                       Return Context.Request.Url.AbsolutePath & " " & Context.Request.Headers("Authorization")
                                   End Function)
             Settings.Set("AIServiceUrl", $"http://127.0.0.1:{Port}/v1")
             Settings.Set("AIApiKey", "sk-test")
             Try
                 Await ChatStreamAsync(New List(Of AIChatMessage) From {New AIChatMessage("user", "你好")},
-                                      AddressOf Deltas.Add, Nothing, Nothing, Sub(c) Calls.AddRange(c))
+                                      AddressOf Deltas.Add, If(Cancel Is Nothing, CancellationToken.None, Cancel.Token), Nothing, Sub(c) Calls.AddRange(c))
             Finally
                 Listener.Stop()
             End Try
             Return Await Server
-        End Using
-    End Function
-
-    ''' <summary>
-    ''' 服务端收到请求后只发出 Body（为 Nothing 时不作答）且不结束回复，300 毫秒后调用方取消；返回抛出的异常。
-    ''' </summary>
-    Private Shared Async Function CancelAgainst(Body As String, Deltas As List(Of String)) As Task(Of Exception)
-        Dim Port = ModCloudAccountTests.FreePort()
-        Using Listener As New HttpListener, Cts As New CancellationTokenSource
-            Listener.Prefixes.Add($"http://127.0.0.1:{Port}/")
-            Listener.Start()
-            Dim Server = Task.Run(Async Function()
-                                      Dim Context = Await Listener.GetContextAsync()
-                                      If Body IsNot Nothing Then
-                                          Context.Response.ContentType = "text/event-stream"
-                                          Await Context.Response.OutputStream.WriteAsync(Encoding.UTF8.GetBytes(Body))
-                                          Await Context.Response.OutputStream.FlushAsync()
-                                      End If
-                                      Cts.CancelAfter(300)
-                                  End Function)
-            Settings.Set("AIServiceUrl", $"http://127.0.0.1:{Port}/v1")
-            Settings.Set("AIApiKey", "sk-test")
-            Try
-                Await ChatStreamAsync(New List(Of AIChatMessage) From {New AIChatMessage("user", "你好")}, AddressOf Deltas.Add, Cts.Token)
-            Catch ex As Exception
-                Return ex
-            Finally
-                Listener.Stop()
-            End Try
-            Return Nothing
         End Using
     End Function
 
@@ -95,12 +70,17 @@ Public Class ModAIChatTests
     ' Job: AI 对话的取消：连接中或等待下一行时取消，报出的是取消而不是超时
     <Fact>
     Public Async Function ChatStream_CancelWhileConnectingOrReading_IsCancellation() As Task
-        Assert.IsAssignableFrom(Of OperationCanceledException)(Await CancelAgainst(Nothing, New List(Of String)))
+        Using Cts As New CancellationTokenSource
+            Await Assert.ThrowsAnyAsync(Of OperationCanceledException)(
+                Function() ChatAgainst(200, Nothing, New List(Of String), New List(Of AIChatToolCall), Cts))
+        End Using
 
         Dim Deltas As New List(Of String)
-        Dim Ex = Await CancelAgainst("data: {""choices"":[{""delta"":{""content"":""你""}}]}" & vbLf & vbLf, Deltas)
+        Using Cts As New CancellationTokenSource
+            Await Assert.ThrowsAnyAsync(Of OperationCanceledException)(
+                Function() ChatAgainst(200, "data: {""choices"":[{""delta"":{""content"":""你""}}]}" & vbLf & vbLf, Deltas, New List(Of AIChatToolCall), Cts))
+        End Using
         Assert.Equal({"你"}, Deltas)
-        Assert.IsAssignableFrom(Of OperationCanceledException)(Ex)
     End Function
 
 End Class
