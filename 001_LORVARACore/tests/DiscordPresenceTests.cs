@@ -37,14 +37,16 @@ public class DiscordPresenceTests : IDisposable
         Assert.StartsWith("已连接", DiscordRichPresenceService.StatusText);
     }
 
-    // Job: Discord presence. A refused handshake leaves Discord's message in the status.
-    [Fact]
-    public async Task Presence_HandshakeError_ShownInStatus()
+    // Job: Discord presence. A refused handshake, as an ERROR event or a close frame, leaves its reason in the status.
+    [Theory]
+    [InlineData(1, """{"cmd":"DISPATCH","evt":"ERROR","data":{"code":4000,"message":"Invalid Client ID"}}""", "Invalid Client ID")]
+    [InlineData(2, """{"code":4000,"message":"Invalid Client ID"}""", "握手被 Discord 拒绝（应用 ID 可能无效）")]
+    public async Task Presence_HandshakeError_ShownInStatus(int op, string reply, string status)
     {
-        using var server = new DiscordPipeServer("""{"cmd":"DISPATCH","evt":"ERROR","data":{"code":4000,"message":"Invalid Client ID"}}""");
+        using var server = new DiscordPipeServer(reply, op);
         Lifecycle.Reach(LifecycleState.Loaded);
 
-        await WaitUntil(() => DiscordRichPresenceService.StatusText == "Invalid Client ID");
+        await WaitUntil(() => DiscordRichPresenceService.StatusText == status);
     }
 
     // Job: Discord presence. A pipe that never answers fails Connect within the 3 s handshake limit.
@@ -71,7 +73,7 @@ public class DiscordPresenceTests : IDisposable
     }
 
     /// <summary>Stand-in for the Discord client's pipe discord-ipc-0 (a unix socket on Linux): records every frame
-    /// body and answers the first one (the handshake) with the given JSON, or never when null.</summary>
+    /// body and answers the first one (the handshake) with the given JSON under the given opcode, or never when null.</summary>
     private sealed class DiscordPipeServer : IDisposable
     {
         private readonly NamedPipeServerStream _pipe = new("discord-ipc-0", PipeDirection.InOut, 1,
@@ -79,9 +81,9 @@ public class DiscordPresenceTests : IDisposable
         private readonly CancellationTokenSource _cts = new();
         public ConcurrentQueue<string> Frames { get; } = new();
 
-        public DiscordPipeServer(string? reply) => _ = Task.Run(() => ServeAsync(reply));
+        public DiscordPipeServer(string? reply, int op = 1) => _ = Task.Run(() => ServeAsync(reply, op));
 
-        private async Task ServeAsync(string? reply)
+        private async Task ServeAsync(string? reply, int op)
         {
             var header = new byte[8];
             await _pipe.WaitForConnectionAsync(_cts.Token);
@@ -94,7 +96,7 @@ public class DiscordPresenceTests : IDisposable
                 if (Frames.Count == 1 && reply is not null)
                 {
                     var data = Encoding.UTF8.GetBytes(reply);
-                    await _pipe.WriteAsync(BitConverter.GetBytes(1).Concat(BitConverter.GetBytes(data.Length)).Concat(data).ToArray(), _cts.Token);
+                    await _pipe.WriteAsync(BitConverter.GetBytes(op).Concat(BitConverter.GetBytes(data.Length)).Concat(data).ToArray(), _cts.Token);
                 }
             }
         }

@@ -56,6 +56,8 @@ public class McpServerTests : IDisposable
             	at jdk.internal.A.b(A.java)
             	at cpw.mods.C.d(C.java)
             	at com.example.mymod.Foo.bar(Foo.java:1)
+            	at TRANSFORMER/create@0.5.1.f/com.simibubi.create.Foo.tick(Foo.java:12)
+            	at net.fabricmc.loader.impl.launch.knot.KnotClient.main(KnotClient.java:23)
             -- System Details --
             	Backend API: OpenGL 4.6 Mesa
             """u8.ToArray());
@@ -185,7 +187,7 @@ public class McpServerTests : IDisposable
         Assert.Equal(1, (int)(await Call("lorvara_clean_trash", new { keepDays = 0 }))["removedFiles"]!);
     }
 
-    // Job: game options: get one key, list with a filter, set with a backup.
+    // Job: game options: get one key, list with a filter, set with a backup that a second set does not replace.
     [Fact]
     public async Task GameOptions_GetFilterSet()
     {
@@ -197,6 +199,9 @@ public class McpServerTests : IDisposable
         Assert.Equal("12", (string)set["oldValue"]!);
         Assert.Contains("renderDistance:12", File.ReadAllText((string)set["backup"]!));
         Assert.Contains("renderDistance:8", File.ReadAllText(Path.Combine(_game, "options.txt")));
+        // A second change in the same second keeps the first backup's content.
+        await Call("lorvara_game_option_set", new { key = "fov", value = "0.5" });
+        Assert.Contains("renderDistance:12", File.ReadAllText((string)set["backup"]!));
     }
 
     // Job: save backups: all saves zipped when no save is named, then listed.
@@ -260,7 +265,8 @@ public class McpServerTests : IDisposable
         }
     }
 
-    // Job: analysis tools: instance check-up, mod analysis, crash analysis (one-word JVM packages are not suspects).
+    // Job: analysis tools: instance check-up, mod analysis, crash analysis (one-word JVM packages and loaders are not
+    // suspects, a module-prefixed frame is read).
     [Fact]
     public async Task Analysis_InstanceModsCrash()
     {
@@ -270,7 +276,7 @@ public class McpServerTests : IDisposable
         Assert.Equal("curios", (string)Assert.Single(mods["missingDependencies"]!.AsArray())!["dependency"]!);
         Assert.Empty(mods["versionMismatch"]!.AsArray());
         var crash = await Call("lorvara_analyze_crash");
-        Assert.Equal(["com.example"], Strings(crash["suspectMods"]));
+        Assert.Equal(["com.example", "com.simibubi"], Strings(crash["suspectMods"]));
         Assert.Equal("NullPointerException", (string)crash["exceptionType"]!);
         // "OpenGL" in the system details and "error" in the description are no GL failure.
         Assert.DoesNotContain(crash["hints"]!.AsArray(), h => ((string)h!["title"]!).Contains("OpenGL"));
@@ -300,6 +306,8 @@ public class McpServerTests : IDisposable
         var before = App.Config.Discord.AppId;
         Assert.True((bool)(await Call("lorvara_config_set", new { key = "DiscordAppId", value = "424242" }))["changed"]!);
         Assert.Equal("424242", App.Config.Discord.AppId);
+        await Call("lorvara_config_set", new { key = "discordappid", value = "434343" });
+        Assert.Equal("434343", App.Config.Discord.AppId);
         ConfigService.TrySetValue("DiscordAppId", before);
         var status = await Call("lorvara_server_status");
         Assert.Equal((true, 32), ((bool)status["running"]!, (int)status["toolCount"]!));

@@ -89,7 +89,8 @@ public static class ConfigService
         lock (_lock)
         {
             var values = _Load();
-            values[key] = JsonSerializer.SerializeToNode(converted, item.Type);
+            // Stored under the declared key, so a key given in another case still reaches its reads.
+            values[item.Key] = JsonSerializer.SerializeToNode(converted, item.Type);
             _Save(values);
         }
         return true;

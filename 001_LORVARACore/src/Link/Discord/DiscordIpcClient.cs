@@ -90,10 +90,10 @@ public sealed class DiscordIpcClient : IDisposable {
         return false;
       }
 
-      // Rejection is detected by a substring match on the reply; any other reply counts as
-      // success.
-      if (op == OpFrame && body != null && body.Contains("\"evt\":\"ERROR\"", StringComparison.OrdinalIgnoreCase)) {
-        error = _ExtractMessage(body) ?? "握手被 Discord 拒绝（应用 ID 可能无效）";
+      // Rejection is a close frame (Discord's answer to an unknown application ID) or an ERROR
+      // event found by a substring match; any other reply counts as success.
+      if (op == OpClose || (op == OpFrame && body != null && body.Contains("\"evt\":\"ERROR\"", StringComparison.OrdinalIgnoreCase))) {
+        error = _ExtractMessage(body ?? "") ?? "握手被 Discord 拒绝（应用 ID 可能无效）";
         return false;
       }
 

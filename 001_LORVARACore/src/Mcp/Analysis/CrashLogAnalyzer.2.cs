@@ -83,7 +83,7 @@ public static class CrashLogAnalyzer
         var hints = BuildHints(text, causes, suspects);
 
         var highlights = lines
-            .Where(l => Regex.IsMatch(l, @"^\s*at\s+[\w$.]+\(") && !l.Contains("java.base/", StringComparison.Ordinal))
+            .Where(l => Regex.IsMatch(l, @"^\s*at\s+(?:[^\s/(]+/){0,2}[\w$.]+\(") && !l.Contains("java.base/", StringComparison.Ordinal))
             .Take(12)
             .ToList();
 
@@ -232,12 +232,13 @@ public static class CrashLogAnalyzer
             "java", "javax", "jdk", "sun", "net.minecraft", "net.minecraftforge", "cpw",
             "org.spongepowered", "com.mojang", "org.lwjgl", "it.unimi", "io.netty",
             "org.apache", "com.google", "org.slf4j", "kotlin", "kotlinx", "org.jetbrains",
-            "oshi", "com.electronwill", "org.objectweb",
+            "oshi", "com.electronwill", "org.objectweb", "net.fabricmc", "net.neoforged", "org.quiltmc",
         };
         var result = new List<string>();
         // Captures two to four segments before a final dot, e.g. "at com.example.foo.Bar.tick("
-        // gives "com.example.foo.Bar", keyed as "com.example".
-        foreach (Match m in Regex.Matches(text, @"^\s*at\s+([\w$]+(?:\.[\w$]+){1,3})\.", RegexOptions.Multiline))
+        // gives "com.example.foo.Bar", keyed as "com.example". A module prefix such as
+        // "TRANSFORMER/create@0.5.1.f/" (Forge 1.17+) or "java.base/" is passed over.
+        foreach (Match m in Regex.Matches(text, @"^\s*at\s+(?:[^\s/(]+/){0,2}([\w$]+(?:\.[\w$]+){1,3})\.", RegexOptions.Multiline))
         {
             var parts = m.Groups[1].Value.Split('.');
             var pkg = string.Join('.', parts.Take(2));

@@ -516,8 +516,8 @@ internal static class GameFileTools {
         Directory.CreateDirectory(dir);
         var backup = Path.Combine(dir, $"{tag}-{DateTime.Now:yyyyMMdd-HHmmss}{Path.GetExtension(path)}");
         // Names have one-second resolution, so two snapshots with the same tag in one second share
-        // a name and the later replaces the earlier.
-        File.Copy(path, backup, overwrite: true);
+        // a name; the earlier is kept, since it holds the file as it was before that second's changes.
+        if (!File.Exists(backup)) File.Copy(path, backup);
         return backup;
     }
 
