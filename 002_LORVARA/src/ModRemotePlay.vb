@@ -235,12 +235,17 @@ Module ModRemotePlay
 
             Dim address As String = ""
             Dim attempts = 0
+            ' 行在后台读，每次只取已读完的行，cpolar 一直不输出时也在 15 秒后结束等待
+            Dim pendingLine As Task(Of String) = Nothing
             While attempts < 30 AndAlso Not CpolarProcess.HasExited
                 Threading.Thread.Sleep(500)
                 attempts += 1
                 Dim line As String = ""
-                While CpolarProcess.StandardOutput.Peek() >= 0
-                    line = CpolarProcess.StandardOutput.ReadLine()
+                While True
+                    If pendingLine Is Nothing Then pendingLine = CpolarProcess.StandardOutput.ReadLineAsync()
+                    If Not pendingLine.IsCompleted OrElse pendingLine.Result Is Nothing Then Exit While
+                    line = pendingLine.Result
+                    pendingLine = Nothing
                     If line.Contains("Address") AndAlso line.Contains("cpolar") Then
                         address = line.Substring(line.IndexOf(":") + 1).Trim
                         Exit While
