@@ -91,13 +91,13 @@ public static class ProjectLinks
     /// <summary>
     /// 主 v1 更新与内置下载清单的 raw 地址。
     /// </summary>
-    public static string UpdateManifest => $"https://raw.githubusercontent.com/{GitHubOwner}/{GitHubRepo}/{ManifestBranch}/update.json";
+    public static string UpdateManifest => $"https://raw.githubusercontent.com/{GitHubOwner}/{GitHubRepo}/{ManifestBranch}/{ManifestV1FileName}";
 
     /// <summary>更新清单的 jsDelivr 镜像地址。</summary>
-    public static string UpdateManifestMirror => $"https://cdn.jsdelivr.net/gh/{GitHubOwner}/{GitHubRepo}@{ManifestBranch}/update.json";
+    public static string UpdateManifestMirror => $"https://cdn.jsdelivr.net/gh/{GitHubOwner}/{GitHubRepo}@{ManifestBranch}/{ManifestV1FileName}";
 
     /// <summary>更新清单的 GitHub 内容接口地址，返回当前分支最新的 blob SHA，供客户端判断版本变更。</summary>
-    public static string UpdateManifestApi => $"https://api.github.com/repos/{GitHubOwner}/{GitHubRepo}/contents/update.json?ref={ManifestBranch}";
+    public static string UpdateManifestApi => $"https://api.github.com/repos/{GitHubOwner}/{GitHubRepo}/contents/{ManifestV1FileName}?ref={ManifestBranch}";
 
     /// <summary>独立服务仓库主页。</summary>
     public static string ServiceRepository =>

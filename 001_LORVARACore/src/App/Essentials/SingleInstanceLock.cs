@@ -27,10 +27,10 @@ internal static class SingleInstanceLock
             stream = File.Open(path, FileMode.Create, FileAccess.ReadWrite, FileShare.Read);
             // ASCII writes no byte-order mark, so ReadOwner's int parse works. leaveOpen keeps the
             // lock stream held after the writer is disposed.
-            using (var generator = new StreamWriter(stream, Encoding.ASCII, 8, leaveOpen: true))
+            using (var writer = new StreamWriter(stream, Encoding.ASCII, 8, leaveOpen: true))
             {
-                generator.Write(ownerPid);
-                generator.Flush();
+                writer.Write(ownerPid);
+                writer.Flush();
             }
             return stream;
         }

@@ -238,8 +238,8 @@ public static class HomepageLanguageApi
                 decorator.Child = null;
                 return true;
             // ItemsControl has no case here, so its variants are never removed or counted.
-            case ContentControl { Content: var content } when ReferenceEquals(content, child):
-                ((ContentControl)parent).Content = null;
+            case ContentControl { Content: var content } control when ReferenceEquals(content, child):
+                control.Content = null;
                 return true;
             default:
                 return false;

@@ -83,9 +83,8 @@ public static class UpdateManifestPlanner
         var (owner, repo) = UpdateManifestPointer.Parse(pointer);
         // The fallback always yields exactly one official entry. Its weight comes from the same
         // tier table v2 uses.
-        const string tier = "official";
         return new UpdateManifestPlan(
-            [new UpdateSourceEntry(owner, repo, UpdateManifestV2.WeightOfTier(tier), tier)],
+            [new UpdateSourceEntry(owner, repo, UpdateManifestV2.WeightOfTier(UpdateManifestV2.TierOfficial), UpdateManifestV2.TierOfficial)],
             false,
             v2Failure,
             []);

@@ -274,7 +274,7 @@ public static class UpdateVersion
     }
 
     /// <summary>按 <see cref="UpdateVersion.Compare(string?, string?)"/> 比较版本名的比较器。</summary>
-    private sealed class StringComparer : IComparer<string>
+    private sealed class VersionNameComparer : IComparer<string>
     {
         public int Compare(string? x, string? y)
         {
@@ -283,5 +283,5 @@ public static class UpdateVersion
     }
 
     /// <summary>供用例里需要 <see cref="IComparer{T}"/> 的地方使用的单例。</summary>
-    public static IComparer<string?> Comparer { get; } = new StringComparer();
+    public static IComparer<string?> Comparer { get; } = new VersionNameComparer();
 }

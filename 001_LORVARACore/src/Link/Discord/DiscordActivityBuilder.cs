@@ -51,12 +51,12 @@ public static class DiscordActivityBuilder
     {
         if (isGame)
         {
-            return fields.Contains("gameVersion") && !string.IsNullOrWhiteSpace(game.InstanceName)
+            return fields.Contains(DiscordRpcFields.GameVersion) && !string.IsNullOrWhiteSpace(game.InstanceName)
                 ? $"正在游玩 {game.InstanceName}"
                 : "正在游玩 Minecraft";
         }
 
-        return fields.Contains("launcherVersion") && !string.IsNullOrWhiteSpace(launcherVersion)
+        return fields.Contains(DiscordRpcFields.LauncherVersion) && !string.IsNullOrWhiteSpace(launcherVersion)
             ? $"LORVARA_Max {launcherVersion}"
             : "LORVARA_Max";
     }
@@ -71,7 +71,7 @@ public static class DiscordActivityBuilder
         long launcherMemory)
     {
         var parts = new List<string>(4);
-        if (fields.Contains("playTime"))
+        if (fields.Contains(DiscordRpcFields.PlayTime))
         {
             var elapsed = now - (isGame ? gameStart ?? now : launcherStart);
             parts.Add(isGame ? "已游玩 " + FormatDuration(elapsed) : "已运行 " + FormatDuration(elapsed));
@@ -79,15 +79,15 @@ public static class DiscordActivityBuilder
 
         if (isGame)
         {
-            if (fields.Contains("gameMemory") && game.MemoryBytes > 0)
+            if (fields.Contains(DiscordRpcFields.GameMemory) && game.MemoryBytes > 0)
                 parts.Add("游戏 " + FormatBytes(game.MemoryBytes));
         }
-        else if (fields.Contains("launcherMemory"))
+        else if (fields.Contains(DiscordRpcFields.LauncherMemory))
         {
             parts.Add("启动器 " + FormatBytes(launcherMemory));
         }
 
-        if (isGame && fields.Contains("serverAddress") && !string.IsNullOrWhiteSpace(game.ServerAddress))
+        if (isGame && fields.Contains(DiscordRpcFields.ServerAddress) && !string.IsNullOrWhiteSpace(game.ServerAddress))
             parts.Add(game.ServerAddress!);
         return string.Join(" · ", parts);
     }

@@ -5,4 +5,4 @@ public static class DiscordHostBridge {
   /// Set by the host. A null provider, or one that throws, is treated as no game.
   /// </summary>
   public static Func<DiscordGameSnapshot?>? GameSnapshotProvider { get; set; }
-};
+}

@@ -18,7 +18,7 @@ public sealed class DiscordIpcClient : IDisposable {
   /// <summary>
   /// With no index given, pipes discord-ipc-0 through discord-ipc-9 are probed in order.
   /// </summary>
-  private const int MaxPipeIndex = 10;
+  private const int PipeCount = 10;
 
   private NamedPipeClientStream? _pipe;
   private Thread? _reader;
@@ -45,7 +45,7 @@ public sealed class DiscordIpcClient : IDisposable {
     _lastError = null;
     // A pipeIndex below zero scans every pipe; otherwise only that one pipe is tried.
     var start = pipeIndex < 0 ? 0 : pipeIndex;
-    var end = pipeIndex < 0 ? MaxPipeIndex - 1 : pipeIndex;
+    var end = pipeIndex < 0 ? PipeCount - 1 : pipeIndex;
     for (var index = start; index <= end; index++) {
       if (_disposed) {
         error = "客户端已释放";

@@ -167,7 +167,7 @@ public sealed class DiscordRichPresenceService : GeneralService {
 
     // 去重：状态没变且距上次发送不足 30 秒就跳过；
     // 此时 IsConnected 可能已是 false，因此下面仍要检查连接并按需重连。
-    if (activity == _lastActivity && Environment.TickCount64 - _lastSentTicks < 30000) {
+    if (activity == _lastActivity && Environment.TickCount64 - _lastSentTicks < ReassertIntervalMs) {
       return;
     }
 

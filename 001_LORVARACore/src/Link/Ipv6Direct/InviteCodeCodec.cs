@@ -231,7 +231,7 @@ public static class InviteCodeCodec
         Span<byte> material = stackalloc byte[payload.Length + 16];
         payload.CopyTo(material);
         tag.AsSpan().CopyTo(material.Slice(payload.Length));
-        Span<byte> hash = stackalloc byte[SignedAckLength];
+        Span<byte> hash = stackalloc byte[SHA256.HashSizeInBytes];
         SHA256.HashData(material[..(payload.Length + tag.Length)], hash);
         return Base32Tail(hash, count);
     }

@@ -52,8 +52,8 @@ public static class Ipv6AddressDetector
                     (DuplicateAddressDetectionState.Preferred or DuplicateAddressDetectionState.Deprecated))
                     continue;
 
-                var stripped = StripScopeId(address)!;
-                var isPrefer = unicast.SuffixOrigin is SuffixOrigin.Random;
+                var stripped = StripScopeId(address);
+                var isTemporary = unicast.SuffixOrigin is SuffixOrigin.Random;
 
                 // 1000 for the OS interface exceeds all other bonuses combined (660), so its
                 // addresses always rank first. OS address, IPv6 gateway, preferred, Ethernet,
@@ -66,9 +66,9 @@ public static class Ipv6AddressDetector
                     score += 100;
                 if (nic.NetworkInterfaceType is NetworkInterfaceType.Ethernet or NetworkInterfaceType.Wireless80211)
                     score += 50;
-                if (!isPrefer) score += 10;
+                if (!isTemporary) score += 10;
 
-                candidates.Add((new Ipv6Candidate(stripped, nic.Name, isPrefer, unicast.SuffixOrigin), score));
+                candidates.Add((new Ipv6Candidate(stripped, nic.Name, isTemporary, unicast.SuffixOrigin), score));
             }
         }
 

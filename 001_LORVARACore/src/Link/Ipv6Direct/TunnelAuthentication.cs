@@ -44,7 +44,7 @@ internal sealed class TunnelAuthentication : IDisposable
     {
         var output = new byte[packet.Length + TagSize];
         packet.CopyTo(output);
-        Span<byte> tag = stackalloc byte[32];
+        Span<byte> tag = stackalloc byte[HMACSHA256.HashSizeInBytes];
         HMACSHA256.HashData(_sendKey, packet, tag);
         tag[..TagSize].CopyTo(output.AsSpan(packet.Length));
         return output;
@@ -59,7 +59,7 @@ internal sealed class TunnelAuthentication : IDisposable
         if (packet.Length < TagSize)
             return false;
         var body = packet[..^TagSize];
-        Span<byte> tag = stackalloc byte[32];
+        Span<byte> tag = stackalloc byte[HMACSHA256.HashSizeInBytes];
         HMACSHA256.HashData(_receiveKey, body, tag);
         if (!CryptographicOperations.FixedTimeEquals(tag[..TagSize], packet[^TagSize..]))
             return false;

@@ -200,35 +200,35 @@ public sealed class UdpReliablePeer : IAsyncDisposable
                 var stream = GetOrAcceptStream(connId);
                 if (stream is not null)
                 {
-                    var (ack2, sack) = stream.GetAckState();
+                    var (streamAck, sack) = stream.GetAckState();
                     // A stream that is already closed gets its final ack from GetOrAcceptStream
                     // and yields null here, so it is not reopened.
-                    _ = SendAckAsync(connId, ack2, sack);
+                    _ = SendAckAsync(connId, streamAck, sack);
                 }
                 break;
             }
 
             case TunnelPacketType.Data:
-                if (GetOrAcceptStream(connId) is { } stream1)
+                if (GetOrAcceptStream(connId) is { } dataStream)
                 {
                     var payload = packet[HeaderSize..];
-                    stream1.HandleData(seq, payload);
+                    dataStream.HandleData(seq, payload);
                     // Data piggybacks the acknowledgement for the reverse direction; it is applied
                     // after the payload.
-                    stream1.HandleAck(ack, sackMask);
+                    dataStream.HandleAck(ack, sackMask);
                 }
                 break;
 
             case TunnelPacketType.Ack:
                 // A bare Ack never creates a stream.
-                if (_streams.TryGetValue(connId, out var stream2))
-                    stream2.HandleAck(ack, sackMask);
+                if (_streams.TryGetValue(connId, out var ackedStream))
+                    ackedStream.HandleAck(ack, sackMask);
                 break;
 
             case TunnelPacketType.Close:
                 // A Close for an unknown connId also creates and announces a stream.
-                if (GetOrAcceptStream(connId) is { } stream3)
-                    stream3.HandleRemoteClose(seq);
+                if (GetOrAcceptStream(connId) is { } closingStream)
+                    closingStream.HandleRemoteClose(seq);
                 break;
         }
     }

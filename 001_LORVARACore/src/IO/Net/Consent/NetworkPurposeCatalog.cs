@@ -20,7 +20,7 @@ public static class NetworkPurposeCatalog
             DescriptionEn: "Check for new versions, announcements and delta updates.",
             FeatureZh: "更新检查",
             FeatureEn: "update checking",
-            Hosts: ["update.launcher.example", "s3.fendetro.online", "staticassets.naids.com", "github.com"]
+            Hosts: [UpdateHost, "s3.fendetro.online", "staticassets.naids.com", "github.com"]
         ),
         new(
             Purpose: NetworkPurpose.MinecraftDownload,

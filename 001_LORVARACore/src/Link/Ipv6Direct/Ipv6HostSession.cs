@@ -169,8 +169,8 @@ public sealed class Ipv6HostSession : IAsyncDisposable
 
     public IReadOnlyList<DirectPeerSnapshot> GetPeers() =>
         _peers.Select(kv => new DirectPeerSnapshot(kv.Key, kv.Value.Peer.IsReachable
-                ? LORVARA.Core.Link.Ipv6Direct.DirectPeerState.Connected
-                : LORVARA.Core.Link.Ipv6Direct.DirectPeerState.Punching,
+                ? DirectPeerState.Connected
+                : DirectPeerState.Punching,
             kv.Value.Peer.RttMs, kv.Value.DirectNoAck, kv.Value.AddedUtc, kv.Value.VirtualId))
         .OrderBy(p => p.VirtualId)
         .ToList();
