@@ -1103,7 +1103,7 @@ public sealed class EnvironmentHistoryEngine
             // would resolve against the wrong directory.
             if (!EnvironmentHistoryPaths.PathEquals(transaction.GameRoot, GameRoot))
             {
-                failures.Add(folder + "（中断的恢复事务与当前游戏目录不匹配，已跳过。）");
+                failures.Add(folder + "（" + TransactionMismatchMessage + "）");
                 continue;
             }
             // The journal does not record progress, so every operation is treated as applied.

@@ -10,7 +10,7 @@ public sealed record LoaderProfile(
     /// <summary>
     /// Empty has no loaders, so IsKnown is false for it.
     /// </summary>
-    public static LoaderProfile Empty { get; } = new((string?)null, new Dictionary<string, string>());
+    public static LoaderProfile Empty { get; } = new(null, new Dictionary<string, string>());
 
     public bool IsKnown => Loaders.Count > 0;
 

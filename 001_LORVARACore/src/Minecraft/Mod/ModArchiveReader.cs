@@ -271,7 +271,7 @@ public static class ModArchiveReader
         else if (raw.Length >= 2 && raw[0] == '\'' && raw[^1] == '\'') raw = raw[1..^1];
         else
         {
-            // strip trailing comment outside quotes
+            // cut the value at the first '#'
             if (raw.Contains('#')) raw = raw[..raw.IndexOf('#')].Trim();
             // The value is cut at the comment first, then unquoted: modId = "x" # note yields x.
             if (raw.Length >= 2 && (raw[0] == '"' || raw[0] == '\'') && raw[^1] == raw[0]) raw = raw[1..^1];

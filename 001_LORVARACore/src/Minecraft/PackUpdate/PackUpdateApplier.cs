@@ -30,13 +30,13 @@ public static class PackUpdateApplier
     /// Counts only file entries, since directory entries are skipped first. Going past the limit
     /// aborts before anything is extracted.
     /// </summary>
-    private const int MaxScanEntries = 20000;
+    private const int MaxScanEntries = PackUpdatePaths.MaxFiles;
 
     /// <summary>
     /// 512 MiB, which is 536,870,912 bytes. It is checked against the declared size and again
     /// against the bytes actually read.
     /// </summary>
-    private const long MaxEntrySize = 512L * 1024 * 1024;
+    private const long MaxEntrySize = PackUpdatePaths.MaxEntryBytes;
 
     /// <summary>
     ///     按方案把整合包应用到指定实例目录。
@@ -73,14 +73,14 @@ public static class PackUpdateApplier
         var removes = new List<PackUpdateEntry>();
         var seenWrites = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         var seenRemoves = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
-        var deferredPreserved = 0;
+        var skipped = 0;
         foreach (var entry in plan.Entries)
         {
             token.ThrowIfCancellationRequested();
             var relative = PackUpdatePaths.NormalizeRelative(entry.RelativePath);
             if (PackUpdatePaths.IsExcluded(relative))
             {
-                deferredPreserved++;
+                skipped++;
                 continue;
             }
 
@@ -96,23 +96,23 @@ public static class PackUpdateApplier
                 case PackUpdateKind.Removed:
                     // 用户改过的文件、本批次待写入的路径与重复项一律保留
                     if (entry.PersonalModified || seenWrites.Contains(relative) || !seenRemoves.Add(relative))
-                        deferredPreserved++;
+                        skipped++;
                     else
                         removes.Add(entry);
                     break;
             }
         }
         // A remove listed before a write of the same path is kept too, or it would move the new file away.
-        deferredPreserved += removes.RemoveAll(entry => seenWrites.Contains(PackUpdatePaths.NormalizeRelative(entry.RelativePath)));
+        skipped += removes.RemoveAll(entry => seenWrites.Contains(PackUpdatePaths.NormalizeRelative(entry.RelativePath)));
 
-        // This is the plan's own Preserved count; deferredPreserved adds the entries skipped here.
+        // This is the plan's own Preserved count; skipped adds the entries skipped here.
         var preserved = plan.Preserved;
         var total = writes.Count + removes.Count;
         // With nothing to do, no staging folder is created and progress jumps straight to 1.
         if (total == 0)
         {
             progress?.Invoke(1d);
-            return new PackUpdateApplyResult(0, 0, preserved, deferredPreserved, false);
+            return new PackUpdateApplyResult(0, 0, preserved, skipped, false);
         }
 
         // The "N" format gives 32 lowercase hex digits with no hyphens, which is the only form
@@ -148,7 +148,7 @@ public static class PackUpdateApplier
                 // preserved.
                 if (!extracted.TryGetValue(relative, out var contentPath))
                 {
-                    deferredPreserved++;
+                    skipped++;
                     ReportProgress();
                     continue;
                 }
@@ -183,7 +183,7 @@ public static class PackUpdateApplier
                 // A file that is already gone counts as preserved, not as a failure.
                 if (!File.Exists(target))
                 {
-                    deferredPreserved++;
+                    skipped++;
                     ReportProgress();
                     continue;
                 }
@@ -196,7 +196,7 @@ public static class PackUpdateApplier
             }
 
             progress?.Invoke(1d);
-            return new PackUpdateApplyResult(written, deleted, preserved, deferredPreserved, false);
+            return new PackUpdateApplyResult(written, deleted, preserved, skipped, false);
         }
         catch (Exception ex)
         {
@@ -205,7 +205,7 @@ public static class PackUpdateApplier
             // wrapped with the partial counts and the rolled-back flag set.
             if (ex is OperationCanceledException) throw;
             throw new PackUpdateApplyException("应用整合包更新失败，已回滚到更新前的状态。",
-                new PackUpdateApplyResult(written, deleted, preserved, deferredPreserved, true), ex);
+                new PackUpdateApplyResult(written, deleted, preserved, skipped, true), ex);
         }
         finally
         {

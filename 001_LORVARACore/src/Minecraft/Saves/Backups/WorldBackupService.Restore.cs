@@ -39,7 +39,7 @@ public sealed partial class WorldBackupService {
             var existed = Directory.Exists(worldFolder);
             var moved = false;
             var installed = false;
-            var journal = false;
+            var committed = false;
             string? undo = null;
             try {
                 // Extraction covers 0–0.3 of progress and the pre-restore backup covers 0.3–0.7.
@@ -86,7 +86,7 @@ public sealed partial class WorldBackupService {
                 // journal.
                 record.Complete = true;
                 WriteJson(journalPath, record);
-                journal = true;
+                committed = true;
                 // Runs uncancellable because the restore is already committed.
                 RecoverCore(root, CancellationToken.None);
                 try { PruneCore(root, manifest.World, retention); }
@@ -94,12 +94,12 @@ public sealed partial class WorldBackupService {
                 _host.NotifyChanged();
                 progress?.Invoke(1);
                 return undo;
-            } catch (Exception ex) when (ex is not OperationCanceledException && !journal) {
+            } catch (Exception ex) when (ex is not OperationCanceledException && !committed) {
                 // A restore whose journal is marked complete is committed and is never rolled back.
                 if (TryRollback(saves, stage, previous, worldFolder, moved, installed)) {
                     // After a successful rollback an incomplete journal is removed. A failed
                     // rollback keeps the journal and both folders.
-                    if (!journal) TryDeleteFile(journalPath);
+                    if (!committed) TryDeleteFile(journalPath);
                 } else {
                     throw new IOException("恢复失败，且无法自动回到恢复前的状态。请勿启动游戏，并保留 " +
                         saves + " 下的 .lorvara-world-" + transactionId + " 目录。", ex);
@@ -107,7 +107,7 @@ public sealed partial class WorldBackupService {
                 throw;
             } finally {
                 // Stage and .before stay while an incomplete journal refers to them.
-                if (journal || !File.Exists(journalPath)) {
+                if (committed || !File.Exists(journalPath)) {
                     TryDeleteTree(saves, stage);
                     TryDeleteTree(saves, previous);
                 }
