@@ -386,7 +386,7 @@ Public Class MdRenderer
         Dim defaultBrush = New SolidColorBrush(Color.FromRgb(215, 219, 226))
         Dim spaceBrush = New SolidColorBrush(Color.FromRgb(230, 233, 240))
 
-        Dim codeLines = Code.Replace(vbLf, vbLf).Split(vbLf)
+        Dim codeLines = Code.Split(vbLf)
 
         ' 正则：匹配字符串字面量、数字、单词
         Dim rxToken = New Regex("(""([^""\\]|\\.)*""|'([^'\\]|\\.)*'|`[^`]*`|\b\d+(\.\d+)?\b|\b[A-Za-z_][A-Za-z0-9_]*\b)")
@@ -455,8 +455,7 @@ Public Class MdRenderer
             If part.StartsWith("**") AndAlso part.EndsWith("**") AndAlso part.Length > 4 Then
                 Para.Inlines.Add(New Run(part.Substring(2, part.Length - 4)) With {.FontWeight = FontWeights.Bold})
             ElseIf part.StartsWith("`") AndAlso part.EndsWith("`") AndAlso part.Length > 2 Then
-                Dim t = part.Substring(1, part.Length - 2)
-                Para.Inlines.Add(New Span(New Run(t) With {.Foreground = Brushes.DarkRed}) With {
+                Para.Inlines.Add(New Span(New Run(part.Substring(1, part.Length - 2)) With {.Foreground = Brushes.DarkRed}) With {
                     .Background = New SolidColorBrush(Color.FromRgb(238, 240, 244)),
                     .FontFamily = New FontFamily("Consolas"),
                     .FontSize = 12.5

@@ -30,7 +30,7 @@ Module ModAIChat
     End Class
 
     ''' <summary>
-    ''' 工具调用定义（只读结构）
+    ''' 工具调用定义
     ''' </summary>
     Public Class AIChatToolCall
         Public Id As String
@@ -54,7 +54,7 @@ Module ModAIChat
 
     Sub New()
         Try
-            HttpClient.DefaultRequestHeaders.UserAgent.ParseAdd("LORVARA2-AI/2.13.1.1." & CStr(0))
+            HttpClient.DefaultRequestHeaders.UserAgent.ParseAdd("LORVARA2-AI/2.13.1.1.0")
         Catch
             'ignore
         End Try
@@ -199,8 +199,6 @@ Module ModAIChat
                 Loop
             End Using
         Catch ex As Exception
-            '区分超时与其他异常
-            If TypeOf ex Is TimeoutException Then Throw
             Throw
         End Try
 

@@ -95,7 +95,7 @@ Public Module ModBedrock
     ''' </summary>
     Private Function BedrockActivateByStart() As String
         Try
-            Dim start_psi = New ProcessStartInfo("cmd.exe", "/c start """" ""shell:AppsFolder\Microsoft.MinecraftUWP_8wekyb3d8bbwe!App""") With {
+            Dim start_psi = New ProcessStartInfo("cmd.exe", "/c start """" """ & BedrockLaunchUri & """") With {
                 .UseShellExecute = False,
                 .CreateNoWindow = True
             }
@@ -115,7 +115,7 @@ Public Module ModBedrock
             Logger.Warn("没有在 AppModel 注册表里找到 Microsoft.MinecraftUWP 包", LogBehavior.ToastIfDebug)
             MyMsgBox("没有检测到 Minecraft for Windows（基岩版）。" & vbCrLf &
                      "如果是从微软商店或 Xbox 应用装的，先确认已经装完，并且用同一个微软账号登录过系统。",
-                     "基岩版没有安装", "我知道了", "", "", False, True, False, Nothing, Nothing, Nothing)
+                     "基岩版没有安装", "我知道了")
             Return
         End If
         ' 先尝试 COM 激活
@@ -141,7 +141,7 @@ Public Module ModBedrock
                  "① " & com_error & vbCrLf &
                  "② " & start_error & vbCrLf &
                  "可以先手动打开一次 Minecraft，确认它能正常启动，再把日志发我。",
-                 "启动失败", "我知道了", "", "", True, True, False, Nothing, Nothing, Nothing)
+                 "启动失败", "我知道了", IsWarn:=True)
     End Sub
 
 End Module

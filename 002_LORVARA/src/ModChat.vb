@@ -179,7 +179,6 @@ Namespace LORVARA
         End Function
 
         Public Async Function SendTextAsync(Text As String) As Task
-            Dim ex As Exception = Nothing
             Try
                 ' When the socket is not open the text is silently dropped and nothing is logged.
                 If IsConnected Then
@@ -188,12 +187,9 @@ Namespace LORVARA
                         New Newtonsoft.Json.Linq.JProperty("text", Text)).ToString(Newtonsoft.Json.Formatting.None)
                     Await SendRawAsync(json)
                 End If
-            Catch e As Exception
-                ex = e
-            End Try
-            If ex IsNot Nothing Then
+            Catch ex As Exception
                 Logger.Warn(ex, "发送聊天消息失败", LogBehavior.ToastIfDebug)
-            End If
+            End Try
         End Function
 
         ''' <summary>

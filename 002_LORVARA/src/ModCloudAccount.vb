@@ -192,11 +192,11 @@ Namespace LORVARA
                     ' leaves the earlier stored one in place.
                     Return New CloudResult(True, "登录成功！欢迎回来，" + GetUserEmail() + "。")
                 End If
-                Dim Err = CType(Data("error_description"), String)
+                Dim ErrorText = CType(Data("error_description"), String)
                 ' A missing error_description gives Nothing, which equals "" in VB, so the default
                 ' message is used.
-                If Err = "" Then Err = "邮箱或密码错误，请重试。"
-                Return New CloudResult(False, Err)
+                If ErrorText = "" Then ErrorText = "邮箱或密码错误，请重试。"
+                Return New CloudResult(False, ErrorText)
             Catch ex As Exception
                 Logger.Error(ex, "云端登录失败", LogBehavior.AlertThenFeedback)
                 Return New CloudResult(False, "登录失败：" + ex.Message)

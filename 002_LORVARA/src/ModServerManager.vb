@@ -107,8 +107,7 @@ Module ModServerManager
             Dim TotalMb As Long = CLng(New Microsoft.VisualBasic.Devices.ComputerInfo().TotalPhysicalMemory / 1024 / 1024)
             ' Half of physical memory clamped to 1024..8192 MB, e.g. 16384 MB gives 8192, 4096 MB
             ' gives 2048, 1024 MB gives 1024 rather than 512.
-            Dim Recommended As Integer = CInt(Math.Min(8192, Math.Max(1024, TotalMb \ 2)))
-            Return Recommended
+            Return CInt(Math.Min(8192, Math.Max(1024, TotalMb \ 2)))
         Catch
             Return 2048
         End Try
@@ -193,17 +192,17 @@ Module ModServerManager
             If ServerType = "paper" Then
                 ' The paper type uses the Purpur API, whose version list holds plain strings
                 ' rather than objects.
-                Dim j = CType(NetRequestByClient("https://api.purpurmc.org/v2/purpur", Nothing, Nothing, Nothing, "*/*", 25000, Nothing, True, Nothing, False, True).DeserializeJson(), JObject)
+                Dim VersionList = CType(NetRequestByClient("https://api.purpurmc.org/v2/purpur").DeserializeJson(), JObject)
                 Dim Vs = New List(Of String)
-                For Each V As JToken In CType(j("versions"), JArray)
+                For Each V As JToken In CType(VersionList("versions"), JArray)
                     Vs.Add(V.ToString())
                 Next
                 Return Vs
             Else
                 ' The vanilla manifest lists objects whose id is the version name.
-                Dim j = CType(NetRequestByClient("https://bmclapi2.bangbang93.com/mc/game/version_manifest.json", Nothing, Nothing, Nothing, "*/*", 25000, Nothing, True, Nothing, False, True).DeserializeJson(), JObject)
+                Dim VersionList = CType(NetRequestByClient("https://bmclapi2.bangbang93.com/mc/game/version_manifest.json").DeserializeJson(), JObject)
                 Dim Vs = New List(Of String)
-                For Each V As JObject In CType(j("versions"), JArray)
+                For Each V As JObject In CType(VersionList("versions"), JArray)
                     Vs.Add(V("id"))
                 Next
                 Return Vs
@@ -215,8 +214,7 @@ Module ModServerManager
         End Try
     End Function
 
-    Public Delegate Sub LogLineReceivedEventHandler(Line As String)
-    Public Event LogLineReceived As LogLineReceivedEventHandler
+    Public Event LogLineReceived(Line As String)
 
     Private InstanceProcess As Process = Nothing
     Private InstanceProcessInstance As ServerInstance = Nothing
@@ -354,9 +352,9 @@ Module ModServerManager
             Dim TargetFile = ""
             If Inst.ServerType = "paper" Then
                 Progress?.Invoke("正在获取 Paper 构建信息（Purpur API）……")
-                Dim bd = CType(NetRequestByClient($"https://api.purpurmc.org/v2/purpur/{Inst.McVersion}", Nothing, Nothing, Nothing, "*/*", 25000, Nothing, True, Nothing, False, True).DeserializeJson(), JObject)
+                Dim VersionInfo = CType(NetRequestByClient($"https://api.purpurmc.org/v2/purpur/{Inst.McVersion}").DeserializeJson(), JObject)
                 ' The latest build number is used for the download address.
-                Dim BuildNumber As Integer = bd("builds")("latest")
+                Dim BuildNumber As Integer = VersionInfo("builds")("latest")
                 Dim DlUrl = $"https://api.purpurmc.org/v2/purpur/{Inst.McVersion}/{BuildNumber}/download"
                 ' Saved as server.jar, the name StartServer starts.
                 TargetFile = Path.Combine(Inst.Folder, "server.jar")
@@ -364,9 +362,9 @@ Module ModServerManager
                 Await DownloadFileAsync(DlUrl, TargetFile, Progress)
             Else
                 Progress?.Invoke($"正在获取原版 {Inst.McVersion} 服务端信息……")
-                Dim vm = CType(NetRequestByClient($"https://bmclapi2.bangbang93.com/version/{Inst.McVersion}", Nothing, Nothing, Nothing, "*/*", 25000, Nothing, True, Nothing, False, True).DeserializeJson(), JObject)
-                Dim DlUrl As String = vm("downloads")("server")("url")
-                Dim ExpectedSha1 As String = vm("downloads")("server")("sha1")
+                Dim VersionInfo = CType(NetRequestByClient($"https://bmclapi2.bangbang93.com/version/{Inst.McVersion}").DeserializeJson(), JObject)
+                Dim DlUrl As String = VersionInfo("downloads")("server")("url")
+                Dim ExpectedSha1 As String = VersionInfo("downloads")("server")("sha1")
                 TargetFile = Path.Combine(Inst.Folder, "server.jar")
                 Progress?.Invoke($"正在下载原版 {Inst.McVersion} 服务端……")
                 Await DownloadFileAsync(DlUrl, TargetFile, Progress)

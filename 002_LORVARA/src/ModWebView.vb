@@ -24,8 +24,7 @@ Friend Module ModWebView
 
     ''' <summary>运行时是否可用</summary>
     Public Function IsRuntimeAvailable() As Boolean
-        Dim err As String = Nothing
-        Return RuntimeVersion(err) IsNot Nothing
+        Return RuntimeVersion() IsNot Nothing
     End Function
 
     ''' <summary>导航到指定地址（若地址无协议，自动补全 https://）</summary>

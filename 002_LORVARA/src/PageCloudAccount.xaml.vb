@@ -105,7 +105,7 @@ Public Class PageCloudAccount
 
     Private Async Sub BtnCloudLogout_Click(sender As Object, e As RoutedEventArgs) Handles BtnCloudLogout.Click
         ' Only result 1, the "退出" button, signs out; cancel or close leaves the session.
-        If MyMsgBox("确定要退出云端账号吗？", "退出登录", "退出", "取消", "", False, True, False, Nothing, Nothing, Nothing) <> 1 Then Exit Sub
+        If MyMsgBox("确定要退出云端账号吗？", "退出登录", "退出", "取消") <> 1 Then Exit Sub
         Await SignOut()
         Hint("已退出登录。", HintType.Green, True)
         RefreshStatus()

@@ -181,11 +181,11 @@ public class UpdatesGitHubModel : IUpdateSource
             // request that returns an empty page.
             for (var page = 1; ; page++)
             {
-                var item = JsonSerializer.Deserialize<List<GithubReleaseModel>>(
+                var batch = JsonSerializer.Deserialize<List<GithubReleaseModel>>(
                     _fetchJson($"https://api.github.com/repos/{_owner}/{_repo}/releases?per_page=100&page={page}"))
                     ?? throw new InvalidDataException("GitHub Release 列表为空响应。");
-                releases.AddRange(item);
-                if (item.Count < 100)
+                releases.AddRange(batch);
+                if (batch.Count < 100)
                 {
                     return releases;
                 }
