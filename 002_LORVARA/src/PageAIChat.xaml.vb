@@ -13,7 +13,7 @@ Public Class PageAIChat
     Private ReadOnly Messages As New List(Of AIChatMessage)
     Private FrmAIWeb As PageAIWeb = Nothing
 
-    Private StreamTextBox As AiMessageBubble = Nothing
+    Private StreamBubble As AiMessageBubble = Nothing
     Private ReadOnly PendingDeltas As New ConcurrentQueue(Of String)
     ''' <summary>
     ''' Deltas may arrive off the UI thread, so they are queued here and drained by this dispatcher
@@ -242,11 +242,11 @@ Public Class PageAIChat
     End Function
 
     Private Sub StreamTimer_Tick(sender As Object, e As EventArgs)
-        If StreamTextBox Is Nothing Then Return
+        If StreamBubble Is Nothing Then Return
         Dim Delta As String = Nothing
         Dim HasNewData As Boolean = False
         While PendingDeltas.TryDequeue(Delta)
-            StreamTextBox.Append(Delta)
+            StreamBubble.Append(Delta)
             HasNewData = True
         End While
         If HasNewData Then PanMsgScroll.ScrollToEnd()
@@ -327,7 +327,7 @@ Public Class PageAIChat
 
     Private Async Sub Send()
         ' The IsStreaming guard stops a second Send while one is in flight, because both would
-        ' share StreamTextBox and StreamCts.
+        ' share StreamBubble and StreamCts.
         If IsStreaming OrElse Not ModCloudAccount.RequireLogin("AI 助手") Then Return
         Dim InputText As String = TxtInput.Text.Trim()
         If InputText = "" Then Return
@@ -336,9 +336,9 @@ Public Class PageAIChat
         AddMessageUi("user", InputText)
         TxtInput.Clear()
 
-        StreamTextBox = AddMessageUi("assistant", "正在思考……")
+        StreamBubble = AddMessageUi("assistant", "正在思考……")
         ' 占位文字只用于显示，收到第一段回复时被替换
-        StreamTextBox.FullText = ""
+        StreamBubble.FullText = ""
         LabStatus.Text = "正在生成……"
         IsStreaming = True
         BtnSend.Visibility = Visibility.Hidden
@@ -356,7 +356,7 @@ Public Class PageAIChat
             ' tools run but Completed stays False, so Finally adds no closing assistant message.
             While Round < 4
                 Round += 1
-                RoundStart = StreamTextBox.FullText.Length
+                RoundStart = StreamBubble.FullText.Length
                 Dim PendingToolCalls As List(Of AIChatToolCall) = Nothing
 
                 Dim Context As List(Of AIChatMessage) = GetContext()
@@ -377,27 +377,27 @@ Public Class PageAIChat
                 End If
 
                 ' 保存 assistant 消息（含 tool_calls 元数据）
-                Dim AiMsg As New AIChatMessage("assistant", StreamTextBox.FullText.Substring(RoundStart))
+                Dim AiMsg As New AIChatMessage("assistant", StreamBubble.FullText.Substring(RoundStart))
                 AiMsg.ToolCallsData = BuildToolCallsData(PendingToolCalls)
                 Messages.Add(AiMsg)
 
                 ' 执行每个工具并保存结果
                 For Each ToolCall In PendingToolCalls
-                    StreamTextBox.Append(vbCrLf & "—— [正在执行工具：" & ToolNameZh(ToolCall.Name) & "] ……")
+                    StreamBubble.Append(vbCrLf & "—— [正在执行工具：" & ToolNameZh(ToolCall.Name) & "] ……")
                     PanMsgScroll.ScrollToEnd()
                     ' After Await this runs on the UI thread, so the page stays unresponsive until
                     ' the tool returns.
                     Dim Result As String = ModLink.ExecuteTool(ToolCall.Name, ToolCall.Arguments)
                     Messages.Add(New AIChatMessage("tool", Result) With {.ToolCallId = ToolCall.Id})
-                    StreamTextBox.Append(vbCrLf & "✔ 工具执行完成：" & ToolNameZh(ToolCall.Name))
+                    StreamBubble.Append(vbCrLf & "✔ 工具执行完成：" & ToolNameZh(ToolCall.Name))
                     PanMsgScroll.ScrollToEnd()
                 Next
             End While
         Catch ex As OperationCanceledException
         Catch ex As Exception
             ' On error the whole bubble text is replaced by the message.
-            StreamTextBox.SetText("⚠ " & ex.Message)
-            StreamTextBox.Viewer.Foreground = FindResource("ColorBrushRedLight")
+            StreamBubble.SetText("⚠ " & ex.Message)
+            StreamBubble.Viewer.Foreground = FindResource("ColorBrushRedLight")
             Hint(ex.Message, HintType.Blue, True)
         Finally
             IsStreaming = False
@@ -408,12 +408,12 @@ Public Class PageAIChat
             ' Only a run that ends without pending tool calls is saved. Cancelled or failed
             ' replies stay on screen but never enter the context, while the user message stays in
             ' Messages either way.
-            If Completed AndAlso StreamTextBox IsNot Nothing AndAlso StreamTextBox.FullText.Substring(RoundStart) <> "" Then
-                Messages.Add(New AIChatMessage("assistant", StreamTextBox.FullText.Substring(RoundStart)))
+            If Completed AndAlso StreamBubble IsNot Nothing AndAlso StreamBubble.FullText.Substring(RoundStart) <> "" Then
+                Messages.Add(New AIChatMessage("assistant", StreamBubble.FullText.Substring(RoundStart)))
             End If
 
-            ' With StreamTextBox cleared, a late timer tick becomes a no-op.
-            StreamTextBox = Nothing
+            ' With StreamBubble cleared, a late timer tick becomes a no-op.
+            StreamBubble = Nothing
             If StreamCts IsNot Nothing Then
                 StreamCts.Dispose()
                 StreamCts = Nothing

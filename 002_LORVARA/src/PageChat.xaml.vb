@@ -115,7 +115,7 @@ Public Class PageChat
         ' Disabled while awaiting so a second click cannot start another connect.
         BtnConnect.IsEnabled = False
         AddSystemMessage("正在连接……")
-        Dim IsOk = Await ModChat.ConnectAsync()
+        Await ModChat.ConnectAsync()
         BtnConnect.IsEnabled = True
         RefreshStatus()
     End Sub

@@ -53,10 +53,9 @@ Public Class PageRemotePlay
     '刷新局域网
     Private Sub RefreshLan()
         Dim Ip = ModRemotePlay.GetLocalIpv4()
-        ' 47989 is the port Moonlight connects to, and 47990 is the management page. Keep both
-        ' consistent with the copy, hotspot and tunnel code.
-        LabLan.Text = $"本机地址：{Ip}:{47989}　手机在 Moonlight 中添加该地址即可"
-        LabMoonlightAddress.Text = $"{Ip}:{47989}"
+        ' StreamPort is the port Moonlight connects to, and WebPort is the management page.
+        LabLan.Text = $"本机地址：{Ip}:{StreamPort}　手机在 Moonlight 中添加该地址即可"
+        LabMoonlightAddress.Text = $"{Ip}:{StreamPort}"
         UpdateGuide(Ip)
     End Sub
 
@@ -65,7 +64,7 @@ Public Class PageRemotePlay
         Dim Ssid = ModRemotePlay.GetHotspotSsid()
         ' An empty SSID means no hotspot was found.
         If Ssid <> "" Then
-            LabHotspot.Text = $"移动热点已开启（SSID：{Ssid}）。手机连接该热点后，在 Moonlight 中添加 {ModRemotePlay.GetLocalIpv4()}:{47989}"
+            LabHotspot.Text = $"移动热点已开启（SSID：{Ssid}）。手机连接该热点后，在 Moonlight 中添加 {ModRemotePlay.GetLocalIpv4()}:{StreamPort}"
         Else
             LabHotspot.Text = "未检测到移动热点。可在 Windows 设置 → 网络和 Internet → 移动热点 中开启（若系统不支持请使用其他方式）。"
         End If
@@ -101,12 +100,12 @@ Public Class PageRemotePlay
     End Sub
 
     Private Sub BtnSunshineOpen_Click(sender As Object, e As RoutedEventArgs) Handles BtnSunshineOpen.Click
-        OpenWebsite($"http://localhost:{47990}")
+        OpenWebsite($"http://localhost:{WebPort}")
     End Sub
 
     Private Sub BtnCopyLan_Click(sender As Object, e As RoutedEventArgs) Handles BtnCopyLan.Click
         Dim Ip = ModRemotePlay.GetLocalIpv4()
-        ClipboardSet($"{Ip}:{47989}", False)
+        ClipboardSet($"{Ip}:{StreamPort}", False)
         Hint("主机地址已复制！", HintType.Green, True)
     End Sub
 
@@ -132,8 +131,8 @@ Public Class PageRemotePlay
             RunInNewThread(
                 Sub()
                     ' Runs off the UI thread because starting the tunnel blocks. It forwards the
-                    ' same port 47989 that the page shows for the local address.
-                    Dim Result = ModRemotePlay.StartCpolarTunnel(47989, "cn")
+                    ' same StreamPort that the page shows for the local address.
+                    Dim Result = ModRemotePlay.StartCpolarTunnel(StreamPort, "cn")
                     ' Controls may only be touched on the UI thread, so the result is handled
                     ' here.
                     RunInUi(

@@ -9,7 +9,7 @@ Namespace LORVARA
 Public Class PageServerMain
 
     '状态
-    Private IsFirstLoad As Boolean = False
+    Private IsInit As Boolean = False
     ''' <summary>
     ''' Rebuilt from scratch on every reload, so a reload always produces new entry objects. Ping
     ''' callbacks rely on that to tell stale results apart.
@@ -29,8 +29,8 @@ Public Class PageServerMain
     Private Sub PageServerMain_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' The central list is read only on the first Loaded. Later visits to the page rely on the
         ' timer and the refresh button.
-        If Not IsFirstLoad Then
-            IsFirstLoad = True
+        If Not IsInit Then
+            IsInit = True
             McServerReload()
         End If
         ' The timer is created once and reused. Loaded restarts it and Unloaded stops it, so no

@@ -30,13 +30,13 @@ Public Class PageWebView
         LabInitDetail.Text = ""
 
         ' 检测运行时是否存在，存在时提取版本号，不存在则直接提示
-        Dim VersionStr As String = Nothing
-        ' A Nothing result means no runtime. VersionStr may still be Nothing, hence the If(…, "")
+        Dim DetectError As String = Nothing
+        ' A Nothing result means no runtime. DetectError may still be Nothing, hence the If(…, "")
         ' fallbacks.
-        Dim Version = ModWebView.RuntimeVersion(VersionStr)
+        Dim Version = ModWebView.RuntimeVersion(DetectError)
         If Version Is Nothing Then
-            LabInitDetail.Text = If(VersionStr, "")
-            ModWebView.ShowRuntimeMissing(WebView, If(VersionStr, ""))
+            LabInitDetail.Text = If(DetectError, "")
+            ModWebView.ShowRuntimeMissing(WebView, If(DetectError, ""))
             ' Both failure paths show the WebView and hide PanInit, so what ShowRuntimeMissing
             ' sets on the WebView is not covered by the loading panel.
             WebView.Visibility = Visibility.Visible
@@ -130,8 +130,8 @@ Public Class PageWebView
     End Sub
 
     Private Sub UpdateStatus()
-        Dim VS As String = Nothing
-        Dim Version = ModWebView.RuntimeVersion(VS)
+        Dim DetectError As String = Nothing
+        Dim Version = ModWebView.RuntimeVersion(DetectError)
         If Version Is Nothing Then
             LabStatus.Text = "WebView2 运行时不可用，请安装 Microsoft Edge WebView2 Runtime。"
         Else

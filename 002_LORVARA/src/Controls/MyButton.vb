@@ -45,16 +45,6 @@ Public Class MyButton
         End Set
     End Property
 
-    ''' <summary>与 ColorType 相同，部分页面用这个名字设置颜色。</summary>
-    Public Property Type As ColorState
-        Get
-            Return ColorType
-        End Get
-        Set(value As ColorState)
-            ColorType = value
-        End Set
-    End Property
-
     Private MouseArgs As MouseButtonEventArgs = Nothing
     Protected Overrides Sub OnMouseLeftButtonUp(e As MouseButtonEventArgs)
         ' 松开左键时基类会调用 OnClick
