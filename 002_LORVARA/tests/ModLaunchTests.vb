@@ -27,7 +27,7 @@ Public Class ModLaunchTests
             Dim Expected = Path.Combine(Mc.Root, "expected.dat")
             McServerSaveFile(Expected, McServerCentralLoad())
             Settings.Set("LaunchInstance", "fabric")
-            Settings.Set("LoginType", 0)
+            Settings.Set("LoginType", McLoginType.Legacy)
             Settings.Set("LoginLegacyName", "Steve")
             Settings.Set("LaunchJavaPath", TestMinecraftFolder.WriteScript(Path.Combine(Mc.Root, "java"),
                 "printf '%s\n' ""$@"" >> args.txt" & vbLf & "cp servers.dat seen.dat" & vbLf & $"cp '{NextDat}' servers.dat" & vbLf & "sleep 0.5"))

@@ -32,7 +32,7 @@ Friend NotInheritable Class TestMinecraftFolder
             Settings.Set(Key, "")
         Next
         Settings.Set("LaunchFolder", ".minecraft")
-        Settings.Set("LoginType", 0)
+        Settings.Set("LoginType", McLoginType.Legacy)
         Directory.Delete(Root, True)
     End Sub
 
