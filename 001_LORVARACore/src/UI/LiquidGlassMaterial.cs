@@ -156,7 +156,6 @@ public static class LiquidGlassMaterial
         var primaryForeground = dark ? pageGradientLeft : Colors.White;
         var primaryHoverSatInit = Math.Clamp(saturationPercent < 18 ? saturationPercent * 1.4 + 8 : saturationPercent * .92, 10, 92);
         var primaryHoverLightInit = dark ? 44.0 : 43.0;
-        var primaryHoverCandidate = HslColor(hue, primaryHoverSatInit, primaryHoverLightInit);
         // Lightness is passed by ref and may be shifted for contrast, so the pressed colour below
         // must be derived after this call.
         var primaryHoverForeground = ChooseReadablePrimaryInk(hue, primaryHoverSatInit, ref primaryHoverLightInit, primaryForeground, dark ? .82 : .89, out var primaryHover);

@@ -108,12 +108,12 @@ public static class LorvaraThemeEngine
         var hue = args.Hue;
         var sat = Math.Clamp((double)args.Saturation, 0, 100);
         var adj = (double)args.LightAdjust;
-        var hsls = new[] { tone.L1, tone.L2, tone.L3, tone.L4, tone.L5, tone.L6, tone.L7, tone.L8 };
+        var lightness = new[] { tone.L1, tone.L2, tone.L3, tone.L4, tone.L5, tone.L6, tone.L7, tone.L8 };
         var rgbs = new (double R, double G, double B)[8];
         for (var i = 0; i < rgbs.Length; i++)
         {
             var s = i == 0 ? sat * 0.2 : sat;
-            var l = hsls[i] * 100.0;
+            var l = lightness[i] * 100.0;
             // LightAdjust weights: full on shades 2 to 4, 30% on shade 1, 40% on 5, 10% on 6, none
             // on 7 and 8. With adj = 10, shade 1 gains 3.
             var corr = i switch { 0 => adj * 0.3, >= 1 and <= 3 => adj, 4 => adj * 0.4, 5 => adj * 0.1, _ => 0 };
@@ -142,8 +142,6 @@ public static class LorvaraThemeEngine
     /// </summary>
     public static (double Offset, (double R, double G, double B) Rgb)[] GenerateTopbar(LorvaraThemeArgs args, bool isDarkMode)
     {
-        double L(double value) => value;
-
         var hue = (double)args.Hue;
         var sat = Math.Clamp((double)args.Saturation, 0, 100);
         var adj = (double)args.LightAdjust;
@@ -152,10 +150,10 @@ public static class LorvaraThemeEngine
         {
             return
             [
-                (0.0, FromHsl2(hue - 21, sat, L(53 + adj))),
-                (0.33, FromHsl2(hue - 7, sat, L(47 + adj))),
-                (0.67, FromHsl2(hue + 7, sat, L(47 + adj))),
-                (1.0, FromHsl2(hue + 21, sat, L(53 + adj)))
+                (0.0, FromHsl2(hue - 21, sat, 53 + adj)),
+                (0.33, FromHsl2(hue - 7, sat, 47 + adj)),
+                (0.67, FromHsl2(hue + 7, sat, 47 + adj)),
+                (1.0, FromHsl2(hue + 21, sat, 53 + adj))
             ];
         }
         var hueTriple = args.TopbarHueTriple is { Length: 3 } h
@@ -166,16 +164,16 @@ public static class LorvaraThemeEngine
         {
             return
             [
-                (0.0, FromHsl2(hue + hueTriple[0], sat, L(lightTriple[0]))),
-                (0.5, FromHsl2(hue + hueTriple[1], sat, L(lightTriple[1]))),
-                (1.0, FromHsl2(hue + hueTriple[2], sat, L(lightTriple[2])))
+                (0.0, FromHsl2(hue + hueTriple[0], sat, lightTriple[0])),
+                (0.5, FromHsl2(hue + hueTriple[1], sat, lightTriple[1])),
+                (1.0, FromHsl2(hue + hueTriple[2], sat, lightTriple[2]))
             ];
         }
         return
         [
-            (0.0, FromHsl2(hue + hueTriple[0], sat, L(48 + adj))),
-            (0.5, FromHsl2(hue + hueTriple[1], sat, L(54 + adj))),
-            (1.0, FromHsl2(hue + hueTriple[2], sat, L(48 + adj)))
+            (0.0, FromHsl2(hue + hueTriple[0], sat, 48 + adj)),
+            (0.5, FromHsl2(hue + hueTriple[1], sat, 54 + adj)),
+            (1.0, FromHsl2(hue + hueTriple[2], sat, 48 + adj))
         ];
     }
 

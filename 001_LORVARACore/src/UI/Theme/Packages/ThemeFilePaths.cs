@@ -23,15 +23,15 @@ public static class ThemeFilePaths
 	}
 	public static string Resolve(string root, string relativePath)
 	{
-		var base_ = Path.GetFullPath(root).TrimEnd(Path.DirectorySeparatorChar);
-		var full = Path.GetFullPath(Path.Combine(base_, Normalize(relativePath)));
+		var fullRoot = Path.GetFullPath(root).TrimEnd(Path.DirectorySeparatorChar);
+		var full = Path.GetFullPath(Path.Combine(fullRoot, Normalize(relativePath)));
 		// The appended separator stops a sibling such as "root2" from matching "root".
-		if (!full.StartsWith(base_ + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)) throw new InvalidDataException("Theme paths must stay inside the theme directory.");
+		if (!full.StartsWith(fullRoot + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)) throw new InvalidDataException("Theme paths must stay inside the theme directory.");
 		// Checks every existing component, including the root itself, for reparse points.
 		for (var current = full; current != null; current = Path.GetDirectoryName(current))
 		{
 			if ((File.Exists(current) || Directory.Exists(current)) && (File.GetAttributes(current) & FileAttributes.ReparsePoint) != 0) throw new InvalidDataException("Theme links are not supported: " + current);
-			if (current.Equals(base_, StringComparison.OrdinalIgnoreCase)) break;
+			if (current.Equals(fullRoot, StringComparison.OrdinalIgnoreCase)) break;
 		}
 		return full;
 	}

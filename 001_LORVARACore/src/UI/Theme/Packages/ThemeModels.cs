@@ -3,7 +3,7 @@ namespace LORVARA.Core.UI.Theme.Packages;
 public sealed record ThemeManifest
 {
     public int SchemaVersion { get; init; } = 1;
-    public int ApiVersion { get; init; } = 1;
+    public int ApiVersion { get; init; } = ThemeApi.Version;
     public required string Id { get; init; }
     public required string Name { get; init; }
     public string Author { get; init; } = "";
@@ -18,7 +18,7 @@ public sealed record ThemeManifest
 
     public void Validate()
     {
-        if (SchemaVersion != 1 || ApiVersion != 1)
+        if (SchemaVersion != 1 || ApiVersion != ThemeApi.Version)
             throw new InvalidDataException($"Unsupported theme schema/API: {SchemaVersion}/{ApiVersion}.");
         // IDs must be 1 to 80 characters of lowercase letters, digits, '.', '_' or '-', must start
         // with a letter or digit, and must not end with '.'. Exact "con", "prn", "aux" and "nul"

@@ -40,7 +40,7 @@ public sealed class ThemePackageService(string themesDirectory, string temporary
     public static bool IsThemeXaml(string file)
     {
         if (!file.EndsWith(".xaml", StringComparison.OrdinalIgnoreCase)) return false;
-        XDocument document = ThemeXamlPolicy.ReadDocument(ReadBounded(file, 8388608), Path.GetFileName(file));
+        XDocument document = ThemeXamlPolicy.ReadDocument(ReadBounded(file, ThemeApi.MaximumFileBytes), Path.GetFileName(file));
         return document.Root?.Name == ThemeXamlPolicy.Presentation + "ResourceDictionary";
     }
 
@@ -57,12 +57,12 @@ public sealed class ThemePackageService(string themesDirectory, string temporary
             return ReadSnapshot(Path.GetDirectoryName(Path.GetFullPath(source))!, synthesized, source, token);
         }
         if (!source.EndsWith(".zip", StringComparison.OrdinalIgnoreCase)) throw new InvalidDataException("Expected a theme directory, XAML resource dictionary or ZIP.");
-        if (new FileInfo(source).Length > 134217728) throw new InvalidDataException("Theme ZIP exceeds 128 MiB.");
+        if (new FileInfo(source).Length > ThemeApi.MaximumPackageBytes) throw new InvalidDataException("Theme ZIP exceeds 128 MiB.");
         string stage = CreateStage();
         try
         {
             using ZipArchive archive = ZipFile.OpenRead(source);
-            if (archive.Entries.Count > 256) throw new InvalidDataException("Too many theme archive entries.");
+            if (archive.Entries.Count > ThemeApi.MaximumFiles) throw new InvalidDataException("Too many theme archive entries.");
             long total = 0; var seen = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
             foreach (ZipArchiveEntry entry in archive.Entries)
             {
@@ -72,7 +72,7 @@ public sealed class ThemePackageService(string themesDirectory, string temporary
                 bool directory = entry.FullName.EndsWith('/') || entry.FullName.EndsWith('\\');
                 string relative = ThemeFilePaths.Normalize(entry.FullName.TrimEnd('/', '\\'));
                 if (!seen.Add(relative)) throw new InvalidDataException("Duplicate theme archive entry: " + relative);
-                if (entry.Length > 8388608 || (total += entry.Length) > 134217728)
+                if (entry.Length > ThemeApi.MaximumFileBytes || (total += entry.Length) > ThemeApi.MaximumPackageBytes)
                     throw new InvalidDataException("Theme archive size limit exceeded.");
                 string output = ThemeFilePaths.Resolve(stage, relative);
                 if (directory) { Directory.CreateDirectory(output); continue; }
@@ -111,13 +111,13 @@ public sealed class ThemePackageService(string themesDirectory, string temporary
             token.ThrowIfCancellationRequested();
             if (!files.ContainsKey(relative))
             {
-                if (files.Count >= 256) throw new InvalidDataException("Too many theme dependencies.");
+                if (files.Count >= ThemeApi.MaximumFiles) throw new InvalidDataException("Too many theme dependencies.");
                 string path = ThemeFilePaths.Resolve(root, relative);
                 long length = new FileInfo(path).Length;
                 // This is deliberately enforced before buffering the dependency.
-                if (length > 8388608 || (total += length) > 134217728)
+                if (length > ThemeApi.MaximumFileBytes || (total += length) > ThemeApi.MaximumPackageBytes)
                     throw new InvalidDataException("Theme dependency size limit exceeded.");
-                byte[] bytes = ReadBounded(path, 8388608);
+                byte[] bytes = ReadBounded(path, ThemeApi.MaximumFileBytes);
                 if (bytes.Length != length) throw new IOException("Theme file changed while reading: " + relative);
                 files.Add(relative, bytes);
                 if (relative.EndsWith(".xaml", StringComparison.OrdinalIgnoreCase))

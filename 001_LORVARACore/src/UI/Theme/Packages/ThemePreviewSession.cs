@@ -9,7 +9,7 @@ public sealed partial class ThemePreviewSession(TimeProvider? timeProvider = nul
     public void MarkPresented() { _started ??= _time.GetTimestamp(); }
     public int RemainingSeconds => _started is { } started
         ? Math.Max(0, (int)Math.Ceiling((ThemeApi.PreviewDuration - _time.GetElapsedTime(started)).TotalSeconds))
-        : 15;
+        : (int)ThemeApi.PreviewDuration.TotalSeconds;
     /// <summary>Keep requires a visible 15-second countdown; leaving, chrome failure or reselection is non-persistent.</summary>
     public bool TryFinish(bool keep)
     {

@@ -31,10 +31,10 @@ public sealed class ThemeResourceLoader
                         {
                             byte[] bytes = package.Files.TryGetValue(key, out byte[]? found) ? found : throw new ThemePackageException("Missing image resource.", key);
                             using MemoryStream temporary = new(bytes, false);
-                            var frame = BitmapDecoder.Create(temporary, System.Windows.Media.Imaging.BitmapCreateOptions.DelayCreation, System.Windows.Media.Imaging.BitmapCacheOption.None);
-                            if (frame.Frames.Count != 1 || frame.Frames[0].PixelWidth > 8192 || frame.Frames[0].PixelHeight > 8192 || (pixels += (long)frame.Frames[0].PixelWidth * frame.Frames[0].PixelHeight) > 33554432)
+                            var decoder = BitmapDecoder.Create(temporary, System.Windows.Media.Imaging.BitmapCreateOptions.DelayCreation, System.Windows.Media.Imaging.BitmapCacheOption.None);
+                            if (decoder.Frames.Count != 1 || decoder.Frames[0].PixelWidth > 8192 || decoder.Frames[0].PixelHeight > 8192 || (pixels += (long)decoder.Frames[0].PixelWidth * decoder.Frames[0].PixelHeight) > 33554432)
                                 throw new ThemePackageException("Theme images exceed the dimension/pixel budget.", key);
-                            int decodeWidth = Math.Min(frame.Frames[0].PixelWidth, 4096);
+                            int decodeWidth = Math.Min(decoder.Frames[0].PixelWidth, 4096);
                             temporary.Position = 0;
                             BitmapImage image = new();
                             image.BeginInit();
