@@ -186,10 +186,10 @@ public sealed class McpHost : HttpServer
             }
 
             // ---------- 单个请求 ----------
-            if (parsed is not JsonObject single2)
+            if (parsed is not JsonObject singleRequest)
                 return JsonRpcError(null, -32600, "请求必须是 JSON 对象。");
 
-            var response = await DispatchAsync(single2, cancellationToken);
+            var response = await DispatchAsync(singleRequest, cancellationToken);
             // 通知没有返回值，按规范 202 Accepted。
             if (response == null) return Empty(HttpStatusCode.Accepted);
 

@@ -2,7 +2,7 @@ namespace LORVARA.Core.Mcp;
 
 /// <summary>
 /// MCP 工具通往启动器的接口。实例、选中项和游戏进程都归启动器管，由它在启动时设置这些委托；
-/// 没设置的委托让对应工具返回 <see cref="RequireHostAttached"/> 的说明。
+/// 没设置的委托让对应工具返回 <see cref="HostNotAttachedMessage"/> 的说明。
 /// </summary>
 public static class McpHostBridge
 {
@@ -29,7 +29,7 @@ public static class McpHostBridge
         string.IsNullOrWhiteSpace(name) ? GetSelectedInstance?.Invoke() : name.Trim();
 
     /// <summary>启动器还没接上时给调用方的说明。</summary>
-    public static string RequireHostAttached() =>
+    public static string HostNotAttachedMessage() =>
         "启动器还没有接入 MCP 服务，暂时无法访问实例和游戏。请让用户先打开启动器主界面，再重试。";
 }
 

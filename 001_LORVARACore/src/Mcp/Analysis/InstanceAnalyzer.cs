@@ -1,7 +1,6 @@
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
-using StringComparer = System.StringComparer;
 
 namespace LORVARA.Core.Mcp.Analysis;
 
@@ -273,21 +272,21 @@ public static class InstanceAnalyzer
         if (string.IsNullOrWhiteSpace(javaPath)) return 0;
 
         // 先试 Java 8 及以前的 1.x 写法
-        var m8 = Regex.Match(javaPath, @"(?:jdk|jre|java)[-_]?1\.(\d+)", RegexOptions.IgnoreCase);
+        var legacyMatch = Regex.Match(javaPath, @"(?:jdk|jre|java)[-_]?1\.(\d+)", RegexOptions.IgnoreCase);
         // The legacy form: "jdk1.8.0_301" gives 8.
-        if (m8.Success && int.TryParse(m8.Groups[1].Value, out var legacy) && legacy <= 8)
-            return legacy == 1 ? 1 : legacy;
+        if (legacyMatch.Success && int.TryParse(legacyMatch.Groups[1].Value, out var legacy) && legacy <= 8)
+            return legacy;
 
         // Java 9+ 的主版本号是目录名的一部分，也可能出现在 /java-17/ 这种路径里
-        var m = Regex.Match(javaPath, @"(?:jdk|jre|java)[-_]?(\d+)", RegexOptions.IgnoreCase);
+        var modernMatch = Regex.Match(javaPath, @"(?:jdk|jre|java)[-_]?(\d+)", RegexOptions.IgnoreCase);
         // "jdk-17.0.2" gives 17. A number outside 5–30 returns 0 here without trying the fallback
         // below.
-        if (m.Success && int.TryParse(m.Groups[1].Value, out var modern))
+        if (modernMatch.Success && int.TryParse(modernMatch.Groups[1].Value, out var modern))
             return modern is >= 5 and <= 30 ? modern : 0;
 
         // 目录名里没版本号的情况：/jdk/bin/java 这种，只能在路径里找独立的版本数字
-        var m9 = Regex.Match(javaPath, @"\b(1[789]|2[0-9])\b");
-        return m9.Success && int.TryParse(m9.Groups[1].Value, out var data) ? data : 0;
+        var bareMatch = Regex.Match(javaPath, @"\b(1[789]|2[0-9])\b");
+        return bareMatch.Success && int.TryParse(bareMatch.Groups[1].Value, out var bareMajor) ? bareMajor : 0;
     }
 
     /// <summary>

@@ -39,6 +39,6 @@ public sealed record ModFileEntry
     /// "Foo.jar.disabled" both become "Foo".
     /// </summary>
     public string Identity => string.IsNullOrWhiteSpace(Metadata?.ModId)
-        ? Path.GetFileNameWithoutExtension(ModDirectoryScanner.StripDisabledSuffix(FileName)).Replace(".disabled", "", StringComparison.OrdinalIgnoreCase)
+        ? Path.GetFileNameWithoutExtension(ModDirectoryScanner.StripDisabledSuffix(FileName)).Replace(ModDirectoryScanner.DisabledSuffix, "", StringComparison.OrdinalIgnoreCase)
         : Metadata.ModId;
 }

@@ -1,5 +1,4 @@
 using System.IO;
-using StringComparer = System.StringComparer;
 
 namespace LORVARA.Core.Mcp.Analysis;
 
@@ -52,7 +51,7 @@ public static class ModDirectoryScanner
         if (!Directory.Exists(directory)) return result;
 
         // Subfolders that cannot be read are skipped while the lazy enumeration runs; hidden files still count.
-        var option = new EnumerationOptions { RecurseSubdirectories = recursive, IgnoreInaccessible = true, AttributesToSkip = 0 };
+        var option = new EnumerationOptions { RecurseSubdirectories = recursive, IgnoreInaccessible = true, AttributesToSkip = FileAttributes.None };
         IEnumerable<string> files;
         try
         {
@@ -103,7 +102,7 @@ public static class ModDirectoryScanner
     public static List<(string Name, string Path, bool IsDirectory, long Size, DateTime
         Modified)> ScanEntries(string directory)
     {
-        var result = new List<(string, string, bool, long, DateTime)>();
+        var result = new List<(string Name, string Path, bool IsDirectory, long Size, DateTime Modified)>();
         if (!Directory.Exists(directory)) return result;
 
         // Any failure stops the listing. Entries gathered so far are still returned and sorted.
@@ -126,6 +125,6 @@ public static class ModDirectoryScanner
         {
         }
         // Directories and files are sorted together by name, ignoring case.
-        return result.OrderBy(x => x.Item1, StringComparer.OrdinalIgnoreCase).ToList();
+        return result.OrderBy(x => x.Name, StringComparer.OrdinalIgnoreCase).ToList();
     }
 }

@@ -19,7 +19,7 @@ public static class ModJarReader
     {
         // Every ".disabled" is removed, not only a trailing one, so "x.jar.disabled" is tested as
         // "x.jar".
-        var name = path.Replace(".disabled", "", StringComparison.OrdinalIgnoreCase);
+        var name = path.Replace(ModDirectoryScanner.DisabledSuffix, "", StringComparison.OrdinalIgnoreCase);
         return ModExtensions.Any(ext => name.EndsWith(ext, StringComparison.OrdinalIgnoreCase));
     }
 
@@ -65,9 +65,9 @@ public static class ModJarReader
         CollectDependencyMap(root["breaks"] as JsonObject, breaks);
 
         var entries = new List<string>();
-        if (root["entrypoints"] is JsonObject endpoints)
+        if (root["entrypoints"] is JsonObject entrypoints)
         {
-            foreach (var (side, value) in endpoints)
+            foreach (var (side, value) in entrypoints)
             {
                 if (value is JsonArray list)
                 {
@@ -277,7 +277,7 @@ public static class ModJarReader
         JsonObject? first = TryParseJson(text) switch
         {
             JsonArray { Count: > 0 } list => list[0] as JsonObject,
-            JsonObject o when o["modList"] is JsonArray marr && marr.Count > 0 => marr[0] as JsonObject,
+            JsonObject o when o["modList"] is JsonArray modList && modList.Count > 0 => modList[0] as JsonObject,
             JsonObject o => o,
             _ => null
         };

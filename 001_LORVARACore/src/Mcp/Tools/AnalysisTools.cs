@@ -41,44 +41,44 @@ internal static class AnalysisTools
                 .Str("instance", "实例名。留空使用当前选中实例。")
                 .Build(),
             Required = McpCapability.Read,
-            Handler = new McpToolHandler((args, _) =>
+            Handler = (args, _) =>
             {
                 var (inst, err) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (err != null) return System.Threading.Tasks.Task.FromResult<object?>(err);
 
                 var analysis = InstanceAnalyzer.Analyze(inst!);
                 return System.Threading.Tasks.Task.FromResult<object?>(ToDictionary(analysis));
-            }),
+            },
         });
     }
 
-    private static Dictionary<string, object?> ToDictionary(InstanceAnalysis a)
+    private static Dictionary<string, object?> ToDictionary(InstanceAnalysis analysis)
     {
         return new()
         {
             ["ok"] = true,
-            ["summary"] = a.Summary,
-            ["instance"] = a.Instance,
-            ["instanceDirectory"] = a.InstanceDirectory,
-            ["gameRoot"] = a.GameRoot,
-            ["mcVersion"] = a.McVersion,
-            ["loader"] = a.Loader,
-            ["loaderVersion"] = a.LoaderVersion,
-            ["javaPath"] = a.JavaPath,
-            ["ramMb"] = a.RamMb,
+            ["summary"] = analysis.Summary,
+            ["instance"] = analysis.Instance,
+            ["instanceDirectory"] = analysis.InstanceDirectory,
+            ["gameRoot"] = analysis.GameRoot,
+            ["mcVersion"] = analysis.McVersion,
+            ["loader"] = analysis.Loader,
+            ["loaderVersion"] = analysis.LoaderVersion,
+            ["javaPath"] = analysis.JavaPath,
+            ["ramMb"] = analysis.RamMb,
             ["stats"] = new Dictionary<string, object?>
             {
-                ["modTotal"] = a.ModTotal,
-                ["modEnabled"] = a.ModEnabled,
-                ["modDisabled"] = a.ModDisabled,
-                ["modSize"] = InstanceAnalyzer.FormatSize(a.TotalModBytes),
-                ["resourcePacks"] = a.ResourcePackCount,
-                ["saves"] = a.SaveCount,
-                ["loaderHistogram"] = a.LoaderHistogram,
+                ["modTotal"] = analysis.ModTotal,
+                ["modEnabled"] = analysis.ModEnabled,
+                ["modDisabled"] = analysis.ModDisabled,
+                ["modSize"] = InstanceAnalyzer.FormatSize(analysis.TotalModBytes),
+                ["resourcePacks"] = analysis.ResourcePackCount,
+                ["saves"] = analysis.SaveCount,
+                ["loaderHistogram"] = analysis.LoaderHistogram,
             },
-            ["errorCount"] = a.Issues.Count(i => i.Severity == "error"),
-            ["warningCount"] = a.Issues.Count(i => i.Severity == "warning"),
-            ["issues"] = a.Issues.Select(i => new Dictionary<string, object?>
+            ["errorCount"] = analysis.Issues.Count(i => i.Severity == "error"),
+            ["warningCount"] = analysis.Issues.Count(i => i.Severity == "warning"),
+            ["issues"] = analysis.Issues.Select(i => new Dictionary<string, object?>
             {
                 ["severity"] = i.Severity,
                 ["code"] = i.Code,
@@ -87,7 +87,7 @@ internal static class AnalysisTools
                 ["suggestion"] = i.Suggestion,
                 ["files"] = i.Files,
             }).ToList(),
-            ["duplicates"] = a.Duplicates.Select(d => new Dictionary<string, object?>
+            ["duplicates"] = analysis.Duplicates.Select(d => new Dictionary<string, object?>
             {
                 ["modId"] = d.Identity,
                 ["files"] = d.Files,
@@ -114,7 +114,7 @@ internal static class AnalysisTools
                 .Bool("includeDisabled", "是否把已禁用的 mod 也算进来，默认只看启用的。")
                 .Build(),
             Required = McpCapability.Read,
-            Handler = new McpToolHandler((args, _) =>
+            Handler = (args, _) =>
             {
                 var (inst, err) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (err != null) return System.Threading.Tasks.Task.FromResult<object?>(err);
@@ -215,7 +215,7 @@ internal static class AnalysisTools
                     ("note", unreadable.Count > 0
                         ? "unreadableJars 里的文件没解析出元数据，可能是加密过的 jar、或者根本不是 mod。"
                         : null)));
-            }),
+            },
         });
     }
 
@@ -236,7 +236,7 @@ internal static class AnalysisTools
                 .Str("file", "直接指定一个日志文件路径（crash-report 或 latest.log）。传了就忽略 instance。")
                 .Build(),
             Required = McpCapability.Read,
-            Handler = new McpToolHandler((args, _) =>
+            Handler = (args, _) =>
             {
                 CrashReport? report;
                 var file = args.Str("file");
@@ -277,7 +277,7 @@ internal static class AnalysisTools
                         ["suggestion"] = h.Suggestion,
                     }).ToList()),
                     ("tail", report.Tail)));
-            }),
+            },
         });
     }
 
@@ -297,7 +297,7 @@ internal static class AnalysisTools
                 .Bool("includeDisabled", "是否搜已禁用的 mod，默认搜。")
                 .Build(),
             Required = McpCapability.Read,
-            Handler = new McpToolHandler((args, _) =>
+            Handler = (args, _) =>
             {
                 var query = args.Str("query", "").Trim();
                 if (query.Length == 0)
@@ -333,7 +333,7 @@ internal static class AnalysisTools
                     ("query", query),
                     ("count", matches.Count),
                     ("matches", matches)));
-            }),
+            },
         });
     }
 

@@ -57,7 +57,7 @@ internal static class GameFileTools {
                 .Int("limit", "最多返回多少项，默认 200。", min: 1, max: 2000)
                 .Build(),
             Required = McpCapability.Read,
-            Handler = new McpToolHandler((args, _) => {
+            Handler = (args, _) => {
                 var (location, failure) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (failure != null) return Task.FromResult<object>(failure);
                 var instance = location!;
@@ -103,7 +103,7 @@ internal static class GameFileTools {
                     ("returned", list.Count),
                     ("truncated", items.Count() > list.Count),
                     ("options", list)));
-            }),
+            },
         });
     }
 
@@ -140,7 +140,7 @@ internal static class GameFileTools {
                 .Str("value", "新值，例如 8。", true)
                 .Build(),
             Required = McpCapability.Write,
-            Handler = new McpToolHandler((args, _) => {
+            Handler = (args, _) => {
                 var (location, failure) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (failure != null) return Task.FromResult<object>(failure);
                 var instance = location!;
@@ -205,7 +205,7 @@ internal static class GameFileTools {
                     ("message", replaced
                         ? $"已把 {key} 从 {oldValue} 改成 {value}。"
                         : $"options.txt 里原来没有 {key}，已追加为 {value}。")));
-            }),
+            },
         });
     }
 
@@ -230,7 +230,7 @@ internal static class GameFileTools {
                 .Str("save", "只备份这个存档（saves 下的目录名）。留空备份全部。")
                 .Build(),
             Required = McpCapability.Write,
-            Handler = new McpToolHandler((args, _) => {
+            Handler = (args, _) => {
                 var (location, failure) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (failure != null) return Task.FromResult<object>(failure);
                 var instance = location!;
@@ -311,7 +311,7 @@ internal static class GameFileTools {
                     ("zipSize", Analysis.InstanceAnalyzer.FormatSize(zipSize)),
                     ("skippedFiles", skipped),
                     ("message", $"已备份 {targets.Count} 个存档到 {zipPath}。")));
-            }),
+            },
         });
     }
 
@@ -329,7 +329,7 @@ internal static class GameFileTools {
                 .Str("instance", "实例名。留空使用当前选中实例。")
                 .Build(),
             Required = McpCapability.Read,
-            Handler = new McpToolHandler((args, _) => {
+            Handler = (args, _) => {
                 var (location, failure) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (failure != null) return Task.FromResult<object>(failure);
                 var instance = location!;
@@ -359,7 +359,7 @@ internal static class GameFileTools {
                     ("exists", true),
                     ("count", list.Count),
                     ("backups", list)));
-            }),
+            },
         });
     }
 
@@ -389,7 +389,7 @@ internal static class GameFileTools {
                 .Bool("enable", "是否立即启用（不加 .disabled 后缀）。默认启用。")
                 .Build(),
             Required = McpCapability.Write,
-            Handler = new McpToolHandler(async (args, token) => {
+            Handler = async (args, token) => {
                 var (location, failure) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (failure != null) return failure;
                 var instance = location!;
@@ -502,7 +502,7 @@ internal static class GameFileTools {
                     ("version", meta?.Version ?? ""),
                     ("depends", meta?.Depends ?? Array.Empty<string>()),
                     ("message", $"已安装「{meta?.Name ?? Path.GetFileName(destination)}」。"));
-            }),
+            },
         });
     }
 

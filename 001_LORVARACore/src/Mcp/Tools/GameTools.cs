@@ -40,7 +40,7 @@ internal static class GameTools
                 // Host delegates stay null until the host attaches. Checking first turns a missing
                 // host into an error result instead of a NullReferenceException.
                 if (McpHostBridge.LaunchGameAsync == null)
-                    return McpResults.Error(McpHostBridge.RequireHostAttached());
+                    return McpResults.Error(McpHostBridge.HostNotAttachedMessage());
                 var instance = args.Str("instance");
                 // A missing extraArgs becomes an empty list, so the host never receives null for
                 // it.
@@ -73,7 +73,7 @@ internal static class GameTools
             Handler = async (_, _) =>
             {
                 if (McpHostBridge.StopGameAsync == null)
-                    return McpResults.Error(McpHostBridge.RequireHostAttached());
+                    return McpResults.Error(McpHostBridge.HostNotAttachedMessage());
                 try
                 {
                     return await McpHostBridge.StopGameAsync();
@@ -97,7 +97,7 @@ internal static class GameTools
             Handler = (_, _) =>
             {
                 if (McpHostBridge.GetGameState == null)
-                    return Task.FromResult<object>(McpResults.Error(McpHostBridge.RequireHostAttached()));
+                    return Task.FromResult<object>(McpResults.Error(McpHostBridge.HostNotAttachedMessage()));
                 // GetSelectedInstance is optional. When the host does not provide it,
                 // currentInstance is reported as null instead of failing the whole call.
                 var state = McpHostBridge.GetGameState();

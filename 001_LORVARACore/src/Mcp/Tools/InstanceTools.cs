@@ -31,7 +31,7 @@ internal static class InstanceTools
                 // Both delegates are needed inside the loop. Checking them together up front means
                 // a partly attached host fails before any listing starts.
                 if (McpHostBridge.ListInstances == null || McpHostBridge.LocateInstance == null)
-                    return Task.FromResult<object>(McpResults.Error(McpHostBridge.RequireHostAttached()));
+                    return Task.FromResult<object>(McpResults.Error(McpHostBridge.HostNotAttachedMessage()));
                 var names = McpHostBridge.ListInstances();
                 // withModCount defaults to true, so leaving it out costs one mods-folder scan per
                 // instance.
@@ -94,32 +94,32 @@ internal static class InstanceTools
                 var (loc, fail) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (fail != null)
                     return Task.FromResult<object>(fail);
-                var l = loc!;
+                var instance = loc!;
                 // isolated uses the same comparison as lorvara_list_instances. Keep the two in step or
                 // they will disagree for the same instance.
                 return Task.FromResult<object>(McpResults.Ok(
-                    ("instance", l.Name),
-                    ("instanceDirectory", l.InstanceDirectory),
-                    ("gameRoot", l.GameRoot),
+                    ("instance", instance.Name),
+                    ("instanceDirectory", instance.InstanceDirectory),
+                    ("gameRoot", instance.GameRoot),
                     ("isolated", string.Equals(
-                        System.IO.Path.GetFullPath(l.InstanceDirectory).TrimEnd('\\'),
-                        System.IO.Path.GetFullPath(l.GameRoot).TrimEnd('\\'),
+                        System.IO.Path.GetFullPath(instance.InstanceDirectory).TrimEnd('\\'),
+                        System.IO.Path.GetFullPath(instance.GameRoot).TrimEnd('\\'),
                         System.StringComparison.OrdinalIgnoreCase)),
-                    ("mcVersion", l.McVersion),
-                    ("loader", l.Loader),
-                    ("loaderVersion", l.LoaderVersion),
-                    ("javaPath", l.JavaPath),
-                    ("ramMb", l.RamMb),
-                    ("javaRecommended", InstanceAnalyzer.RecommendedJavaMajor(l.McVersion)),
+                    ("mcVersion", instance.McVersion),
+                    ("loader", instance.Loader),
+                    ("loaderVersion", instance.LoaderVersion),
+                    ("javaPath", instance.JavaPath),
+                    ("ramMb", instance.RamMb),
+                    ("javaRecommended", InstanceAnalyzer.RecommendedJavaMajor(instance.McVersion)),
                     ("directories", new Dictionary<string, object?>
                     {
-                        ["mods"] = DescribeDirectory(ModDirectoryScanner.Mods(l), countArchives: true),
-                        ["resourcepacks"] = DescribeDirectory(ModDirectoryScanner.ResourcePacks(l), countArchives: false),
-                        ["shaderpacks"] = DescribeDirectory(ModDirectoryScanner.ShaderPacks(l), countArchives: false),
-                        ["saves"] = DescribeDirectory(ModDirectoryScanner.Saves(l), countArchives: false),
-                        ["config"] = DescribeDirectory(ModDirectoryScanner.Config(l), countArchives: false),
-                        ["logs"] = DescribeDirectory(ModDirectoryScanner.Logs(l), countArchives: false),
-                        ["crash-reports"] = DescribeDirectory(ModDirectoryScanner.CrashReports(l), countArchives: false)
+                        ["mods"] = DescribeDirectory(ModDirectoryScanner.Mods(instance), countArchives: true),
+                        ["resourcepacks"] = DescribeDirectory(ModDirectoryScanner.ResourcePacks(instance), countArchives: false),
+                        ["shaderpacks"] = DescribeDirectory(ModDirectoryScanner.ShaderPacks(instance), countArchives: false),
+                        ["saves"] = DescribeDirectory(ModDirectoryScanner.Saves(instance), countArchives: false),
+                        ["config"] = DescribeDirectory(ModDirectoryScanner.Config(instance), countArchives: false),
+                        ["logs"] = DescribeDirectory(ModDirectoryScanner.Logs(instance), countArchives: false),
+                        ["crash-reports"] = DescribeDirectory(ModDirectoryScanner.CrashReports(instance), countArchives: false)
                     })));
             }
         });
@@ -145,17 +145,17 @@ internal static class InstanceTools
                 var (loc, fail) = McpInstanceResolver.Resolve(args.Str("instance"));
                 if (fail != null)
                     return Task.FromResult<object>(fail);
-                var l = loc!;
+                var instance = loc!;
                 // An empty or whitespace area means the game root itself. Any other value must
                 // pass ResolveUnder, which returns null for paths outside the root, and that is
                 // rejected before the disk is touched.
                 var area = args.Str("area", "");
                 string? dir;
                 if (string.IsNullOrWhiteSpace(area))
-                    dir = l.GameRoot;
+                    dir = instance.GameRoot;
                 else
                 {
-                    dir = McpPath.ResolveUnder(l.GameRoot, area);
+                    dir = McpPath.ResolveUnder(instance.GameRoot, area);
                     if (dir == null)
                         return Task.FromResult<object>(McpResults.Error(
                             $"路径「{area}」超出了游戏目录范围，已拒绝。", "area 必须是游戏根目录下的相对路径。"));
@@ -182,7 +182,7 @@ internal static class InstanceTools
                         {
                             ["name"] = System.IO.Path.GetFileName(d),
                             ["type"] = "directory",
-                            ["path"] = System.IO.Path.GetRelativePath(l.GameRoot, d)
+                            ["path"] = System.IO.Path.GetRelativePath(instance.GameRoot, d)
                         });
                     foreach (var f in System.IO.Directory.EnumerateFiles(dir, "*", opt))
                     {
@@ -195,7 +195,7 @@ internal static class InstanceTools
                             ["size"] = InstanceAnalyzer.FormatSize(fi.Length),
                             ["modified"] = fi.LastWriteTime.ToString("yyyy-MM-dd HH:mm:ss"),
                             ["disabled"] = ModDirectoryScanner.IsDisabled(fi.Name),
-                            ["path"] = System.IO.Path.GetRelativePath(l.GameRoot, fi.FullName)
+                            ["path"] = System.IO.Path.GetRelativePath(instance.GameRoot, fi.FullName)
                         });
                     }
                 }

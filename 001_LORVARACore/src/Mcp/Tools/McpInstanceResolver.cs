@@ -12,7 +12,7 @@ internal static class McpInstanceResolver
         // Without a LocateInstance hook no instance can be found, so the host error is returned
         // first.
         if (McpHostBridge.LocateInstance == null)
-            return (null, McpResults.Error(McpHostBridge.RequireHostAttached()));
+            return (null, McpResults.Error(McpHostBridge.HostNotAttachedMessage()));
 
         var resolved = McpHostBridge.ResolveInstanceName(name);
         if (string.IsNullOrWhiteSpace(resolved))

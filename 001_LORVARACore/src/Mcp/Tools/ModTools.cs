@@ -250,7 +250,7 @@ internal static class ModTools
                 // Disabling appends the suffix to the full path ("x.jar" becomes
                 // "x.jar.disabled"). Enabling strips it back off.
                 var target = disable
-                    ? mod.FullPath + ".disabled"
+                    ? mod.FullPath + ModDirectoryScanner.DisabledSuffix
                     : ModDirectoryScanner.StripDisabledSuffix(mod.FullPath);
 
                 // Only enabling pre-checks for a name clash, which means two copies of one mod.
