@@ -300,21 +300,8 @@ internal static class LauncherTools
             return resolved != null && File.Exists(resolved) ? resolved : null;
         }
 
-        try
-        {
-            // Newest by last write time; the Exists check drops files removed between listing and
-            // inspection, and an enumeration error yields null.
-            return Directory.EnumerateFiles(directory, "*.log")
-                .Select(p => new FileInfo(p))
-                .Where(f => f.Exists)
-                .OrderByDescending(f => f.LastWriteTime)
-                .Select(f => f.FullName)
-                .FirstOrDefault();
-        }
-        catch
-        {
-            return null;
-        }
+        // Newest by last write time; an enumeration error yields null.
+        return Analysis.CrashLogAnalyzer.FindLatest(directory, "*.log");
     }
 
     /// <summary>只保留最后若干行，不把几 MB 的日志整个留在内存里。</summary>
